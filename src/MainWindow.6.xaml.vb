@@ -1,0 +1,352 @@
+Imports PCDLRN
+Imports System.ComponentModel
+Imports System.IO
+Imports System.Windows
+Imports System.Windows.Controls
+Imports System.Windows.Media
+Imports System.Windows.Media.Animation
+Partial Public Class MainWindow
+    Inherits System.Windows.Window
+
+#Region " Private Members "
+#Region " Instances "
+#End Region
+
+
+#End Region
+
+    Private Sub RunProbeCollection(ByVal o As Object, ByVal p As DoWorkEventArgs)
+        Dim worker As BackgroundWorker = Nothing
+        Try
+            worker = TryCast(o, BackgroundWorker)
+            Dim r As StatusBarInfo
+            r = New StatusBarInfo
+            r.PGBMaximum = _pcdApplication.Parts.Count
+            r.DoWorkEventArgs = p
+            ''' Batch for each loaded part program
+            For partnum = 1 To _pcdApplication.Parts.Count
+                ' One StatusBarInfo instance serves both bars; PGBNumber is switched before each
+                ' report.
+                r.PGBNumber = StatusBarInfo.ENUM_PGB.TWO
+                r.Message = partnum.ToString & "' out of " & r.PGBMaximum.ToString
+                worker.ReportProgress(partnum, r)
+
+                Dim program As PartProgram = CType(_pcdApplication.Parts.Item(partnum), PartProgram)
+                ' The field is replaced per program because OnProgressChanged reads
+                ' _commands.Count as the command bar maximum.
+                _commands = program.Commands
+
+                ''' Batch for each command in the part program
+                For cmdNumber = 1 To _commands.Count
+                    r.PGBNumber = StatusBarInfo.ENUM_PGB.ONE
+                    Dim com As Command = CType(_commands.Item(cmdNumber), PCDLRN.Command)
+                    worker.ReportProgress(cmdNumber, r)
+
+                    If com.IsLoadProbe Then 'If the command is a Load probe command
+                        Dim probe As LoadProbe = com.LoadProbeCommand
+                        Dim probeNotFound As Boolean = True
+                        Dim s As String
+
+                        If _probeFiles.Count > 0 Then
+                            For Each s In _probeFiles
+                                If StrComp(probe.ProbeID, s, CompareMethod.Binary) = 0 Then
+                                    probeNotFound = False
+                                    Exit For
+                                End If
+                            Next
+                        End If
+
+                        ' Each new probe adds two entries, the .prb and the .stp file.
+                        If probeNotFound Then
+                            _probeFiles.Add(probe.ProbeID + ".prb")
+                            _probeFiles.Add(probe.ProbeID + ".stp")
+                        End If
+                    End If
+
+                    'IF COMMAND IS AN ALIGN COMMAND
+                    If com.IsAlignment Then
+                        Dim ac As AlignCmnd = com.AlignmentCommand
+
+                        ' The first command of each program is never used as an alignment source.
+                        If cmdNumber <> 1 Then
+                            Dim rl As String = ac.StartupCmd
+                            ' For these commands the name comes from ExternalID instead of
+                            ' StartupCmd; "A1:UV_CMD" gives "A1".
+                            If ac.ExternalID.Contains("UV_CMD") Then
+                                Dim s() As String = ac.ExternalID.Split(":"c)
+                                rl = s(0)
+                            End If
+
+                            If Not String.IsNullOrEmpty(rl) Then
+                                Dim UnitIsUsed As Boolean = True
+                                Dim s2 As String
+
+                                If _alignmentFiles.Count > 0 Then
+                                    For Each s2 In _alignmentFiles
+                                        If StrComp(rl, s2, CompareMethod.Binary) = 0 Then
+                                            UnitIsUsed = False
+                                            Exit For
+                                        End If
+                                    Next
+                                End If
+
+                                If UnitIsUsed Then 'If the Alignment station is not already in the List
+                                    ' The extension test ignores case but the stored name keeps
+                                    ' its casing; "Base" is stored as "Base.als", and "base.ALS"
+                                    ' stays as is.
+                                    Dim rk As String = UCase(rl)
+                                    If rk.Contains(".ALS") Then
+                                        _alignmentFiles.Add(rl) 'Then add it in the correct format
+                                    Else
+                                        _alignmentFiles.Add(rl + ".als")
+                                    End If
+                                End If
+                            End If
+                        End If
+                    End If
+
+                    If com.ObType = 76 Then
+                        Dim fcc As FlowControlCmd = com.FlowControlCommand
+                        Dim a As String = fcc.GetLeftSideOfAssignment()
+                        Dim b As String = fcc.GetRightSideOfAssignment()
+                        ' Only the left side of the assignment is kept, and only when both sides
+                        ' are non-empty.
+                        If a <> "" And b <> "" Then _fileNames.Add(a)
+                    End If
+
+                    If com.ObType = 12348 Or com.ObType = 12350 Or com.ObType = 12346 Then
+                        Dim s1 As String = com.GetText(CType(152, ENUM_FIELD_TYPES), 0)
+                        If s1 <> "" Then _dataFiles.Add(s1)
+                    End If
+
+                    If com.ObType = 175 Then
+                        Dim r3 As String = com.GetText(CType(245, ENUM_FIELD_TYPES), 0)
+                        If r3 <> "" Then
+                            Dim s3 As String = RemovePLine(r3)
+                            ' A Nothing result from RemovePLine adds nothing.
+                            If s3 IsNot Nothing Then _extraFiles.Add(s3)
+                        End If
+                    End If
+
+                Next
+            Next
+            Dim TempPath, TempDirectory, TempDatumShiftDirectory, TempSubroutinesDirectory As String
+
+            ''' Check for the various support files and copy them if necessary
+            TempPath = "SOFTWARE\Wow6432Node\" + _pcdInfo.PCDRegistrySubkey + "\"
+            ' Collapses a doubled backslash where the subkey already starts or ends with one.
+            TempPath = TempPath.Replace("\\", "\")
+            ' A missing value yields Nothing.
+            TempDirectory = CStr(My.Computer.Registry.GetValue(TempPath, "ProbePath", Nothing))
+            CopyTheProbeFiles()
+
+            TempDatumShiftDirectory = CStr(My.Computer.Registry.GetValue(TempPath, "AlignmentPath", Nothing))
+            CopyTheAlignmentFiles()
+
+            TempSubroutinesDirectory = CStr(My.Computer.Registry.GetValue(TempPath, "SubroutinePath", Nothing))
+            CopyTheSubroutineFiles()
+
+            CopySelectedFiles(_dataFiles)
+            CopySelectedFiles(_extraFiles)
+
+        Catch ex As Exception
+            _hasError = True
+            LogException(ex, "Problem Running Background Worker #1 Doing Work!")
+            PlayError()
+        Finally
+            worker = Nothing
+        End Try
+    End Sub
+    Private Sub OnCollectionCompleted(ByVal o As Object, ByVal p As RunWorkerCompletedEventArgs)
+        Try
+            ' Error is checked before Cancelled, and a cancelled run also sets _hasError.
+            If Not p.Error Is Nothing Then
+                PCDMISMessageBox.Show(p.Error.Message)
+            ElseIf p.Cancelled Then
+                PCDMISMessageBox.Show("Operation Canceled", "Canceled", MessageBoxButton.OK, MessageBoxImage.Information)
+                _hasError = True
+            End If
+        Catch ex As Exception
+            LogException(ex, "Problem Running Background Worker #1 After Doing Work!")
+            PlayError()
+        Finally
+            ' These resets run even when showing the message throws.
+            ExportProgressBar.Visibility = Visibility.Hidden
+            SecondaryProgressBar.Visibility = Visibility.Hidden
+            Text_PGB2.Text = String.Empty
+            ExportProgressBar.Value = 0
+            lbl_Status.Content = String.Empty
+        End Try
+    End Sub
+    Private Sub OnProgressChanged(ByVal o As Object, ByVal p As ProgressChangedEventArgs)
+        Try
+            Dim r As StatusBarInfo
+            r = TryCast(p.UserState, StatusBarInfo)
+            ''' Report progress and display it in the progress bar -- see XAML --
+            Dim CheckBoxC As CheckBox
+            CheckBoxC = Nothing
+            ' A CheckBox passed as the worker argument is turned green and animated on every
+            ' progress report.
+            If r.DoWorkEventArgs IsNot Nothing Then
+                CheckBoxC = TryCast(r.DoWorkEventArgs.Argument, CheckBox)
+                If CheckBoxC IsNot Nothing Then
+                    With CheckBoxC
+                        .Foreground = Brushes.Green
+                        .BorderBrush = Brushes.Green
+                        .Background = Brushes.Green
+                    End With
+                    Storyboard.SetTargetName(_progressAnimation, CheckBoxC.Name)
+                    _busyStoryboard.Begin(CheckBoxC, True)
+                End If
+            End If
+            Select Case r.PGBNumber
+                Case StatusBarInfo.ENUM_PGB.TWO
+                    ' The part-program bar only appears when more than one program is open.
+                    If r.PGBMaximum > 1 Then
+                        SecondaryProgressBar.Visibility = Visibility.Visible
+                        SecondaryProgressBar.Maximum = r.PGBMaximum
+                        ' ProgressPercentage carries a raw part or command number, not a
+                        ' percentage, which is why Maximum is set to the matching count.
+                        SecondaryProgressBar.Value = p.ProgressPercentage
+                        Text_PGB2.Text = p.ProgressPercentage.ToString + " / " + r.PGBMaximum.ToString
+                    End If
+                Case StatusBarInfo.ENUM_PGB.ONE
+                    With ExportProgressBar
+                        .IsIndeterminate = False
+                        .Maximum = _commands.Count
+                        .Value = p.ProgressPercentage
+                    End With
+            End Select
+        Catch ex As Exception
+            LogException(ex, "Problem Reporting Progress of Background Worker #1!")
+            PlayError()
+        End Try
+    End Sub
+
+    Private Sub CopyReportFiles(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs)
+        Dim Worker As BackgroundWorker = Nothing
+        Dim ProtectedPrntWrdFldrs As List(Of String)
+        Try
+            Dim TempString, TempString2, TempString3, TempString4, TempString5 As String
+            Dim TempFileInfo1, TempFileInfo2 As FileInfo
+            Dim NewDir As DirectoryInfo
+
+            Worker = TryCast(sender, BackgroundWorker)
+
+            ProtectedPrntWrdFldrs = New List(Of String)
+            Dim RinHwrd As ReportWindow = _partProgram.ReportWindow
+            If RinHwrd Is Nothing Then Throw New Exception("The RinHWrd Result is nothing")
+
+            RinHwrd.WritePGMName()
+
+            TempString2 = RinHwrd.MasterTemplatePath
+
+            Dim MainRinHpage As Pages = RinHwrd.Pages
+            If MainRinHpage Is Nothing Then Throw New Exception("The Pages object is nothing")
+
+            _pageCount = MainRinHpage.Count
+            ' Any non-zero page count counts as True.
+            If MainRinHpage.Count Then
+                For index = 1 To _pageCount
+                    _currentPage = index
+                    Dim MainRinHPage1 As PCDLRN.Page = MainRinHpage.Item(index)
+                    Dim MainRinHRepCtrls As ReportControls = MainRinHPage1.ReportControls
+                    If MainRinHPage1 Is Nothing Then Throw New Exception("The Page object is nothing")
+
+                    ' The control count bounds the inner loop; progress restarts at 1 for each
+                    ' page.
+                    _pendingState = MainRinHPage1.ReportControls.Count
+                    For index1 = 1 To CInt(_pendingState)
+                        Worker.ReportProgress(index1)
+
+                        Dim Main1RinHPage11 As ReportControl = MainRinHRepCtrls.Item(index1)
+                        If Main1RinHPage11 Is Nothing Then Throw New Exception("The ReportControl object is nothing")
+
+                        Select Case CInt(Main1RinHPage11.ObType)
+                            ' Only these control types are cast to IReportLiteralActiveX; the cast
+                            ' would throw for others.
+                            Case 26603, 26515, 60448
+                                ' Paths are stored once each, compared case-sensitively.
+                                If ProtectedPrntWrdFldrs.IndexOf(DirectCast(Main1RinHPage11, IReportLiteralActiveX).Path) = -1 Then
+
+                                    ProtectedPrntWrdFldrs.Add(DirectCast(Main1RinHPage11, IReportLiteralActiveX).Path)
+                                End If
+                        End Select
+
+                        ' Cancelling here returns before any file is copied.
+                        If CType(sender, BackgroundWorker).CancellationPending Then
+                            e.Cancel = True
+                            Return
+                        End If
+                    Next
+                Next
+            End If
+
+            TempString = _exportDirectory.FullName & "\ReportFiles\"
+            ' Every ".prt" in the export path becomes a folder separator, so
+            ' "C:\Out\Part1.prt\ReportFiles\" turns into "C:\Out\Part1\\ReportFiles\" and report
+            ' files get a folder per program.
+            TempString = Replace(TempString, ".prt", "\")
+            Log("Export folder: " & TempString)
+            NewDir = New DirectoryInfo(TempString)
+
+            If NewDir.Exists = False Then
+                NewDir.Create()
+            End If
+
+            TempFileInfo1 = New FileInfo(TempString2)
+            TempString3 = TempString & "\" & TempFileInfo1.Name
+            TempString3 = Replace(TempString3, "ó3", "")
+            TempFileInfo2 = New FileInfo(TempString3)
+
+            ' An existing read-only copy would make the overwriting CopyTo fail, so its attributes
+            ' are reset to Normal first.
+            If TempFileInfo2.Exists Then
+                TempFileInfo2.Attributes = FileAttributes.Normal
+            End If
+            ' A missing master template is skipped without an error.
+            If TempFileInfo1.Exists Then
+                TempFileInfo1.CopyTo(TempString3, True)
+            End If
+
+            If _pcdInfo.PCDInstallFolder IsNot Nothing Then
+                For Each FileName As String In ProtectedPrntWrdFldrs
+
+                    Dim NewFileInfo As FileInfo
+                    ' If FileName is already a rooted path, Path.Combine returns it unchanged and
+                    ' the install folder is ignored.
+                    TempString4 = System.IO.Path.Combine(_pcdInfo.PCDInstallFolder, FileName)
+                    ' The source is looked up with ".prt" swapped for the fixed suffix, but the
+                    ' destination below keeps FileName as collected.
+                    TempString4 = Replace(TempString4, ".prt", "ó3.html")
+
+                    NewFileInfo = New FileInfo(TempString4)
+                    TempString5 = Replace(TempString, "\\", "\") & FileName
+
+                    If NewFileInfo.Exists = True Then
+                        NewFileInfo.CopyTo(TempString5, True)
+                        Log(" +" & NewFileInfo.FullName)
+                    End If
+
+                    ' Files copied before cancellation stay in the export folder.
+                    If Worker.CancellationPending Then
+                        e.Cancel = True
+                        Log("Cancelled: " & e.Cancel.ToString())
+                        Return
+                    End If
+
+                Next
+            End If
+
+        Catch ex As Exception
+            ' The failure is recorded in _hasFailed instead of reaching RunWorkerCompleted.
+            _hasFailed = True
+            LogException(ex, "Problem Running Background Worker #2 Doing Work!")
+            PlayError()
+        Finally
+            Worker = Nothing
+        End Try
+
+    End Sub
+
+End Class

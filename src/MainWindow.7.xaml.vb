@@ -1,0 +1,193 @@
+#Region "Imports statements"
+Imports System.ComponentModel
+Imports System.IO
+Imports System.Windows
+Imports System.Windows.Controls
+Imports System.Windows.Controls.Primitives
+Imports System.Windows.Media
+Imports System.Windows.Media.Animation
+Imports PC_DMIS_PRT.IO
+Imports PC_DMIS_PRT.Access
+#End Region
+
+Partial Public Class MainWindow
+    Inherits System.Windows.Window
+
+#Region "Get Data Woker"
+    Private Sub bgwGetData_RunWorkerCompleted(ByVal o As Object, ByVal p As RunWorkerCompletedEventArgs)
+        Try
+            If p.Error IsNot Nothing Then
+                ShowException(FormatExceptionMessage(p.Error))
+                Return
+            End If
+            ' Error is checked before Cancelled, so a failed run shows the exception and never
+            ' the cancel message.
+            If p.Cancelled Then
+                Common.MessageBoxInfo(
+                    "End User",
+                    "The function CleanPCDFROLDER has been canceled" & vbCrLf & vbCrLf,
+                    MessageBoxButton.OK,
+                    MessageBoxImage.Information
+                )
+                _hasFailed = True
+                Return
+            End If
+            lbl_Status.Content = ""
+            Return
+        Catch ex As Exception
+            LogToFile(ex, "")
+            Return
+        Finally
+            ' Finally also runs after the early Returns above, so the worker is restarted
+            ' after an error, a cancellation or success alike.
+            If _pcdApplication IsNot Nothing Then
+                StartStopBGW(_pcdApplication, True)
+            End If
+            lbl_Status.Content = ""
+        End Try
+    End Sub
+
+    Private Sub OnWorkerProgressChanged(ByVal o As Object, ByVal p As ProgressChangedEventArgs)
+        Dim e As DoWorkEventArgs
+        Dim chck As System.Windows.Forms.CheckBox
+        Try
+            ' Progress value 1 sets Maximum before Value is assigned below. RangeBase keeps
+            ' Value within Minimum and Maximum, so setting Value first would clip it to the
+            ' old Maximum.
+            If p.ProgressPercentage = 1 Then
+                With ExportProgressBar
+                    .Maximum = CDbl(_pendingState)
+                End With
+            End If
+
+            e = TryCast(p.UserState, DoWorkEventArgs)
+            If e IsNot Nothing Then
+                chck = TryCast(e.Argument, System.Windows.Forms.CheckBox)
+            End If
+
+            lbl_Status.Content = "" & CStr(_currentPage) & "" & CStr(_pageCount) & ""
+
+            With ExportProgressBar
+                .Value = p.ProgressPercentage
+            End With
+        Catch ex As Exception
+            LogToFile(ex, "")
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' This runs on the worker thread and must not touch WPF controls. Every exception is
+    ''' caught and logged here, so the completed handler never sees p.Error from this method. A
+    ''' failure only shows up through _isArchiving.
+    ''' </summary>
+    Private Sub DoBackgroundWork(ByVal o As Object, ByVal p As DoWorkEventArgs)
+        ' store the object into a variable
+        Dim bgwAsync As BackgroundWorker = Nothing
+        Try
+            bgwAsync = TryCast(o, BackgroundWorker)
+            bgwAsync.ReportProgress(100)
+
+            ' Any existing archive is deleted before the tool runs, so a file at _archivePath
+            ' afterwards was written by this run.
+            Dim ProcessFilePath As New FileInfo(_archivePath)
+            If ProcessFilePath IsNot Nothing AndAlso ProcessFilePath.Exists Then
+                ProcessFilePath.Delete()
+            End If
+
+            Dim Desktop As String = Environment.ExpandEnvironmentVariables(DirectCast(Application.Current, Application).GetAssemblyInfo())
+            Desktop = Desktop & "..\PC_DMIS_PRT.exe"
+            Desktop = Replace(Desktop, "", "")
+            Dim strArguement As String = Desktop & " /RegistryPath " & _archivePath & " /OpenDirectory " & _exportDirectory.ToString() & ""
+            Dim fileToRun As New FileInfo(Desktop)
+            ' A missing executable fails here, before Shell runs, and ends up in the Catch
+            ' below.
+            If fileToRun IsNot Nothing AndAlso Not fileToRun.Exists Then
+                Throw New Exception("The file " & Desktop)
+            End If
+
+            strArguement = Replace(strArguement, "", "")
+
+            LogBatch("[BATCH]" & strArguement)
+            ' Wait is True and no timeout is given, so this blocks the worker thread until the
+            ' tool exits. Cancellation is only checked after that, so a cancel request cannot
+            ' stop a running tool.
+            Dim intReturnValue As Integer = Shell(strArguement, AppWinStyle.NormalFocus, True)
+
+            ' Log the batch that was processed
+            LogBatch("[BATCH] (PC_DMIS_PRT.exe).The return code was: " & intReturnValue.ToString())
+            LogBatch("[LOG] Cleaning of the PC_DMIS_PRT.exe batch is finished")
+
+            ' mark the work as cancelled when a cancellation is pending
+            If bgwAsync.CancellationPending Then
+                p.Cancel = True
+            End If
+            Return
+        Catch ex As Exception
+            ' A failure sets the same flag that OnExportCompleted sets on cancellation.
+            _isArchiving = True
+            LogToFile(ex, "")
+            Return
+        End Try
+    End Sub
+
+    Private Sub OnExportCompleted(ByVal o As Object, ByVal p As RunWorkerCompletedEventArgs)
+        Try
+            If p.Error IsNot Nothing Then
+                ShowException(FormatExceptionMessage(p.Error))
+                Return
+            End If
+            If p.Cancelled Then
+                Common.MessageBoxInfo(
+                    "End User",
+                    "The function CleanPCDFROLDER has been canceled" & vbCrLf & vbCrLf,
+                    MessageBoxButton.OK,
+                    MessageBoxImage.Information
+                )
+                _isArchiving = True
+                Return
+            End If
+            Return
+        Catch ex As Exception
+            LogToFile(ex, "")
+            Return
+        Finally
+            ' This stops the progress animation whether the export succeeded, failed or was
+            ' cancelled.
+            ExportProgressBar.BasicProgressAsync(False)
+            lbl_Status.Content = String.Empty
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' UserState may carry a DoWorkEventArgs whose Argument is the CheckBox being processed.
+    ''' Only that case highlights a box and starts the storyboard on it.
+    ''' </summary>
+    Private Sub AnimateProgress(ByVal o As Object, ByVal p As ProgressChangedEventArgs)
+        Dim chck As CheckBox
+        Try
+            Dim e As DoWorkEventArgs = TryCast(p.UserState, DoWorkEventArgs)
+            Dim sba As StatusBarInfo = TryCast(p.UserState, StatusBarInfo)
+            If e IsNot Nothing Then
+                chck = TryCast(e.Argument, CheckBox)
+                If chck IsNot Nothing Then
+                    With chck
+                        .Foreground = Brushes.Green
+                        .BorderBrush = Brushes.Green
+                        .Background = Brushes.Green
+                    End With
+                    Storyboard.SetTargetName(_progressAnimation, chck.Name)
+                    ' The second argument makes the storyboard controllable, so it can be
+                    ' stopped or paused later through the same CheckBox.
+                    _busyStoryboard.Begin(chck, True)
+                End If
+            End If
+
+            ExportProgressBar.BasicProgressAsync(True)
+            ExportProgressBar.BeginAnimation(RangeBase.ValueProperty, New DoubleAnimation())
+        Catch ex As Exception
+            LogToFile(ex, "")
+        End Try
+    End Sub
+#End Region
+
+End Class
