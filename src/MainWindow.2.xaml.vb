@@ -35,7 +35,7 @@ Partial Public Class MainWindow
 
         Catch ex As System.Exception
             ' Exception
-            Journal(ex, "Error while fading out the ""Export Registry"" checkbox.")
+            ErrorLogger.LogError(ex, "Error while fading out the ""Export Registry"" checkbox.")
         End Try
     End Sub
 
@@ -103,7 +103,7 @@ Partial Public Class MainWindow
                     End If
 
                     '' save the selected folder
-                    Save_UserIsNotAppSession(My.Settings)
+                    My.Settings.Save()
 
                 Case 2
                     ' Quotes are stripped from the argument. A folder that doesn't exist
@@ -166,11 +166,11 @@ Partial Public Class MainWindow
                 ' Only a colon followed by a space is replaced, so the text after "REV" and
                 ' "on" becomes " - ". The drive colon in "C:\" has no space and stays.
                 _archivePath = _archivePath.Replace(": ", " - ")
-                Journal("Archive file: " & _archivePath)
+                Trace.WriteLine("Archive file: " & _archivePath)
             End If
 
         Catch ex As System.Exception
-            Journal(ex, "Error in setting _selectedFolderExists == True")
+            ErrorLogger.LogError(ex, "Error in setting _selectedFolderExists == True")
         End Try
         Return result
     End Function
@@ -249,7 +249,7 @@ Partial Public Class MainWindow
 
             result = True
         Catch ex As System.Exception
-            Journal(ex, "Error caught in RegistryBackup(ByVal intendedRegKey As RegistryKey) As Boolean ")
+            ErrorLogger.LogError(ex, "Error caught in RegistryBackup(ByVal intendedRegKey As RegistryKey) As Boolean ")
         End Try
         Return result
 
@@ -280,7 +280,7 @@ Partial Public Class MainWindow
                     ProgressBar.ValueProperty,
                     New DoubleAnimation())
 
-                Journal("Begin Registry Backup, Looking for Registry Settings")
+                Trace.WriteLine("Begin Registry Backup, Looking for Registry Settings")
                 Dim regLocation As String
                 regLocation = String.Empty
                 If Not PCDInfo.Is64BitProcess() Then
@@ -293,7 +293,7 @@ Partial Public Class MainWindow
                 ' backslash ("\X" gives "SOFTWARE\X").
                 regLocation = regLocation + _pcdInfo.PCDRegistrySubkey
 
-                Journal("Querying registry :" & regLocation)
+                Trace.WriteLine("Querying registry :" & regLocation)
                 regFilesList.Clear()
                 ' The header and the encoding go together. This file has the REGEDIT4 header
                 ' and the writer's default encoding. The HKCU file below has the version 5.00
@@ -304,7 +304,7 @@ Partial Public Class MainWindow
                 xRegFileData = My.Computer.Registry.LocalMachine.OpenSubKey(regLocation, False)
                 If xRegFileData IsNot Nothing Then
                     regFilesList.Add("[" + xRegFileData.Name + "]")
-                    Journal("Found registry :" & xRegFileData.Name)
+                    Trace.WriteLine("Found registry :" & xRegFileData.Name)
                     CollectRegistryEntries(xRegFileData, regFilesList)
                     ' _exportDirectory is set only by ResolveSelectedFolder, so that has to
                     ' run and return True first.
@@ -319,7 +319,7 @@ Partial Public Class MainWindow
                     End If
 
                     xRegFileDataString = xRegFileDataString + ".reg"
-                    Journal("saving registry :" + xRegFileDataString)
+                    Trace.WriteLine("saving registry :" + xRegFileDataString)
 
                     ''Serialize the list into the actual file
                     Dim xFileStream As New FileStream(xRegFileDataString,
@@ -341,7 +341,7 @@ Partial Public Class MainWindow
                 ''---------------------------------------------------------
 
                 regLocation = "Software" + _pcdInfo.PCDRegistrySubkey
-                Journal("Querying registry :" & regLocation)
+                Trace.WriteLine("Querying registry :" & regLocation)
 
                 Dim xFileStream2 As FileStream
                 regFilesList.Clear()
@@ -349,7 +349,7 @@ Partial Public Class MainWindow
                 xRegFileData = My.Computer.Registry.CurrentUser.OpenSubKey(regLocation, False)
                 If xRegFileData IsNot Nothing Then
                     regFilesList.Add("[" + xRegFileData.Name + "]")
-                    Journal("Querying registry :" & xRegFileData.Name)
+                    Trace.WriteLine("Querying registry :" & xRegFileData.Name)
                     CollectRegistryEntries(xRegFileData, regFilesList)
                     xRegFileDataString = _exportDirectory.ToString() +
                                          "\PCDLRN_HKCU"
@@ -360,7 +360,7 @@ Partial Public Class MainWindow
                     End If
 
                     xRegFileDataString = xRegFileDataString + ".reg"
-                    Journal("saving registry :" + xRegFileDataString)
+                    Trace.WriteLine("saving registry :" + xRegFileDataString)
 
                     ''Serialize the list into the actual file
                     xFileStream2 = New FileStream(xRegFileDataString,
@@ -381,10 +381,10 @@ Partial Public Class MainWindow
                 cbx_ExportRegistrySettings.Focusable = True
                 cbx_ExportRegistrySettings.Visibility = Visibility.Visible
 
-                Journal("Registry backup finished")
+                Trace.WriteLine("Registry backup finished")
             End If
         Catch ex As System.Exception
-            Journal(ex, "Registry Backup and File Creation Exception")
+            ErrorLogger.LogError(ex, "Registry Backup and File Creation Exception")
         Finally
             ' This runs even when the box is unchecked or the export failed.
             ExportProgressBar.IsIndeterminate = False

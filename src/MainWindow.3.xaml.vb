@@ -13,7 +13,7 @@ Partial Public Class MainWindow
 
         Try
 
-            Log("Start...")
+            Trace.WriteLine("Start...")
 
             If cbx_CollectTheDatFiles.IsChecked Then
 
@@ -57,7 +57,7 @@ Partial Public Class MainWindow
 
                                 Dim TempFilePath As String = String.Concat(TempFolder.FullName, "\", file.Name)
                                 file.CopyTo(TempFilePath, True)
-                                Log(String.Concat("The 'Calibration and Setup' file '", file.FullName, "' has been successfully collected to the temporary folder '", TempFilePath, "'."))
+                                Trace.WriteLine(String.Concat("The 'Calibration and Setup' file '", file.FullName, "' has been successfully collected to the temporary folder '", TempFilePath, "'."))
                             Next
                         End If
                     End If
@@ -75,7 +75,7 @@ Partial Public Class MainWindow
         Catch ex As Exception
 
             Dim ErrorMessage As String = "Not all 'Calibration and Setup' files could be be found and collected."
-            ShowExceptionMessage(ex, ErrorMessage)
+            ErrorLogger.LogError(ex, ErrorMessage)
 
         Finally
 
@@ -88,7 +88,7 @@ Partial Public Class MainWindow
 
         Try
 
-            Log("Start...")
+            Trace.WriteLine("Start...")
 
             If cbx_CollectTheUserFiles.IsChecked Then
 
@@ -125,7 +125,7 @@ Partial Public Class MainWindow
 
                             Dim TempFilePath As String = String.Concat(TempFolder.FullName, "\", PCDUserFile.Name)
                             PCDUserFile.CopyTo(TempFilePath, True)
-                            Log(String.Concat("The 'User file' '", PCDUserFile.FullName, "' has been successfully collected to the temporary folder '", TempFilePath, "'."))
+                            Trace.WriteLine(String.Concat("The 'User file' '", PCDUserFile.FullName, "' has been successfully collected to the temporary folder '", TempFilePath, "'."))
                         Next
                     End If
                 End If
@@ -139,7 +139,7 @@ Partial Public Class MainWindow
         Catch ex As Exception
 
             Dim ErrorMessage As String = "Not all 'User' files could be found and collected."
-            ShowExceptionMessage(ex, ErrorMessage)
+            ErrorLogger.LogError(ex, ErrorMessage)
 
         Finally
 
@@ -157,7 +157,7 @@ Partial Public Class MainWindow
             ' checked box is silently skipped.
             If cbx_CommonDocumentsFolder.IsChecked AndAlso _commonDocumentsDefault Then
 
-                Log("Start...")
+                Trace.WriteLine("Start...")
 
                 With cbx_CommonDocumentsFolder
                     .Foreground = Media.Brushes.Orange
@@ -177,7 +177,7 @@ Partial Public Class MainWindow
                     ' CopyDirectory copies the whole tree, including subfolders, and overwrites
                     ' existing files.
                     My.Computer.FileSystem.CopyDirectory(_pcdInfo.PCDDocumentFilesFolder, TempFolder.FullName, True)
-                    Log(String.Concat("The 'Common Documents' folder '", _pcdInfo.PCDDocumentFilesFolder, "' has been successfully copied to the folder '", TempFolder.FullName, "'."))
+                    Trace.WriteLine(String.Concat("The 'Common Documents' folder '", _pcdInfo.PCDDocumentFilesFolder, "' has been successfully copied to the folder '", TempFolder.FullName, "'."))
                 End If
 
                 With cbx_CommonDocumentsFolder
@@ -190,7 +190,7 @@ Partial Public Class MainWindow
         Catch ex As Exception
 
             Dim ErrorMessage As String = "The 'Common Documents' folder could not be be copied."
-            ShowExceptionMessage(ex, ErrorMessage)
+            ErrorLogger.LogError(ex, ErrorMessage)
 
         Finally
 
@@ -305,7 +305,7 @@ Partial Public Class MainWindow
         Catch ex As Exception
 
             Dim ErrorMessage As String = "Not all debug files could be be found and collected."
-            ShowExceptionMessage(ex, ErrorMessage)
+            ErrorLogger.LogError(ex, ErrorMessage)
 
         Finally
 
@@ -370,7 +370,7 @@ Partial Public Class MainWindow
         Catch ex As Exception
 
             Dim ErrorMessage As String = "The reporting folder could not be be copied."
-            ShowExceptionMessage(ex, ErrorMessage)
+            ErrorLogger.LogError(ex, ErrorMessage)
 
         Finally
 
@@ -431,7 +431,7 @@ Partial Public Class MainWindow
         Catch ex As Exception
 
             Dim ErrorMessage As String = "The current part program could not be be copied."
-            ShowExceptionMessage(ex, ErrorMessage)
+            ErrorLogger.LogError(ex, ErrorMessage)
 
         Finally
 
@@ -441,5 +441,69 @@ Partial Public Class MainWindow
         End Try
 
     End Sub
+
+    ''' <summary>
+    ''' Pumps the GUI thread's messages for one second, so that the progress and completion
+    ''' handlers of the worker a step waits for can run.
+    ''' </summary>
+    Private Sub WaitFor1SecondToFreeTheGuiThread()
+        Dim frame As New DispatcherFrame()
+        _tmr.Tag = frame
+        _tmr.Interval = TimeSpan.FromSeconds(1)
+        _tmr.Start()
+        Dispatcher.PushFrame(frame)
+    End Sub
+
+    Private Sub OnTimerTick(ByVal sender As Object, ByVal e As EventArgs) Handles _tmr.Tick
+        _tmr.Stop()
+        CType(_tmr.Tag, DispatcherFrame).Continue = False
+    End Sub
+
+    Private Sub _ReportingBackgroundWorker_DoWork(ByVal sender As Object, ByVal e As DoWorkEventArgs)
+        Dim worker As BackgroundWorker = TryCast(sender, BackgroundWorker)
+        Dim reportingFolder As String = Path.Combine(_pcdInfo.PCDInstallFolder, "Reporting")
+        Dim targetFolder As String = Path.Combine(_exportDirectory.FullName, "Reporting")
+        worker.ReportProgress(0, e)
+        My.Computer.FileSystem.CopyDirectory(reportingFolder, targetFolder, True)
+        Trace.WriteLine(String.Concat("The reporting folder '", reportingFolder, "' has been successfully copied to the folder '", targetFolder, "'."))
+        e.Cancel = worker.CancellationPending
+    End Sub
+
+    Private Sub _ReportingBackgroundWorker_RunWorkerCompleted(ByVal sender As Object, ByVal e As RunWorkerCompletedEventArgs)
+        If WorkerFailed(e) Then _isCollecting = True
+    End Sub
+
+    Private Sub _ActivePartProgrammBackgroundWorker_DoWork(ByVal sender As Object, ByVal e As DoWorkEventArgs)
+        Dim worker As BackgroundWorker = TryCast(sender, BackgroundWorker)
+        Dim programFile As New FileInfo(_partProgram.FullName)
+        Dim targetFile As String = Path.Combine(_exportDirectory.FullName, programFile.Name)
+        worker.ReportProgress(0, e)
+        programFile.CopyTo(targetFile, True)
+        Trace.WriteLine(String.Concat("The active part program '", programFile.FullName, "' has been successfully copied to '", targetFile, "'."))
+        e.Cancel = worker.CancellationPending
+    End Sub
+
+    Private Sub _ActivePartProgrammBackgroundWorker_ProgressChanged(ByVal sender As Object, ByVal e As ProgressChangedEventArgs)
+        AnimateProgress(sender, e)
+    End Sub
+
+    Private Sub _ActivePartProgrammBackgroundWorker_RunWorkerCompleted(ByVal sender As Object, ByVal e As RunWorkerCompletedEventArgs)
+        If WorkerFailed(e) Then _activePpSucceeded = True
+    End Sub
+
+    ''' <summary>
+    ''' Shows the error of a step's worker, or that it was cancelled. True when its work did not
+    ''' finish.
+    ''' </summary>
+    Private Function WorkerFailed(ByVal e As RunWorkerCompletedEventArgs) As Boolean
+        lbl_Status.Content = String.Empty
+        If e.Error IsNot Nothing Then
+            ErrorLogger.LogError(e.Error, "A step's worker failed.")
+            MessageBox.Show(e.Error.Message)
+        ElseIf e.Cancelled Then
+            MessageBox.Show("Operation Canceled", "Canceled", MessageBoxButton.OK, MessageBoxImage.Information)
+        End If
+        Return e.Error IsNot Nothing OrElse e.Cancelled
+    End Function
 
 End Class

@@ -75,7 +75,7 @@ Partial Class MainWindow
             Dim FilestoFind As String
 
             ' The registry key of the installed version
-            strRegistryKey = "HKEY_LOCAL_MACHINE\SOFTWARE\" & PCDLicenseInfo.PCDRegistrySubkey & "\Setup"
+            strRegistryKey = "HKEY_LOCAL_MACHINE\SOFTWARE\" & _pcdInfo.PCDRegistrySubkey & "\Setup"
             ' This collapses a doubled separator left when the registry subkey begins or ends with
             ' a backslash.
             strRegistryKey = strRegistryKey.Replace("\\", "\")
@@ -84,15 +84,15 @@ Partial Class MainWindow
             FilestoFind = CStr(My.Computer.Registry.GetValue(strRegistryKey, "InstallLocation", Nothing))
 
             ' These are the files that need to be copied
-            If Me.ListOfQFiles.Count > 0 Then
+            If Me._fileNames.Count > 0 Then
 
                 Dim strSearchFolder As String = Nothing
 
                 ' If the search uses the current directory then strSpecificRunTimeFolders = folder of the part program
-                If PCDLicenseInfo.PCDSearchOptions.RecallAlignment_SearchesInCurrentDirectory AndAlso PCDcurrentPartProgram IsNot Nothing Then
+                If _pcdInfo.PCDSearchOptions.RecallAlignment_SearchesInCurrentDirectory AndAlso _partProgram IsNot Nothing Then
                     ' strSpecificRunTimeFolders stays Nothing unless current-directory search is
                     ' on and a part program is open.
-                    Dim tmpCurrentPartProgramFileInfo As FileInfo = New FileInfo(PCDcurrentPartProgram.FullName)
+                    Dim tmpCurrentPartProgramFileInfo As FileInfo = New FileInfo(_partProgram.FullName)
                     If tmpCurrentPartProgramFileInfo IsNot Nothing Then
                         strSpecificRunTimeFolders = tmpCurrentPartProgramFileInfo.DirectoryName
                     End If
@@ -101,10 +101,10 @@ Partial Class MainWindow
                 strFileSearchFolder = strSpecificRunTimeFolders
 
                 ' Each file in the List
-                For Each strSourceFileName In Me.ListOfQFiles
+                For Each strSourceFileName In Me._fileNames
 
                     ' Create the Destination Folder Path
-                    strSaveFileName = SelectedFolder.ToString & "\Subroutines\"
+                    strSaveFileName = _exportDirectory.ToString & "\Subroutines\"
                     strSaveFileName = Replace(strSaveFileName, "\\", "\")
 
                     SubroutineFolder = New DirectoryInfo(strSaveFileName)
@@ -127,17 +127,17 @@ Partial Class MainWindow
                     Else
 
                         ' Find the folder to search in
-                        If PCDLicenseInfo.PCDSearchOptions.RecallAlignment_SearchesInCurrentDirectory And Not PCDLicenseInfo.PCDSearchOptions.RecallAlignment_SearchesInCurrentDirectoryFirst And Not PCDLicenseInfo.PCDSearchOptions.RecallAlignment_SearchesInUserDirectory Then
+                        If _pcdInfo.PCDSearchOptions.RecallAlignment_SearchesInCurrentDirectory And Not _pcdInfo.PCDSearchOptions.RecallAlignment_SearchesInCurrentDirectoryFirst And Not _pcdInfo.PCDSearchOptions.RecallAlignment_SearchesInUserDirectory Then
                             strSearchFolder = strFileSearchFolder
 
-                        ElseIf PCDLicenseInfo.PCDSearchOptions.RecallAlignment_SearchesInUserDirectory And Not PCDLicenseInfo.PCDSearchOptions.RecallAlignment_SearchesInCurrentDirectory Then
+                        ElseIf _pcdInfo.PCDSearchOptions.RecallAlignment_SearchesInUserDirectory And Not _pcdInfo.PCDSearchOptions.RecallAlignment_SearchesInCurrentDirectory Then
                             strSearchFolder = FilestoFind
 
-                        ElseIf PCDLicenseInfo.PCDSearchOptions.RecallAlignment_SearchesInCurrentDirectory And PCDLicenseInfo.PCDSearchOptions.RecallAlignment_SearchesInUserDirectory Then
+                        ElseIf _pcdInfo.PCDSearchOptions.RecallAlignment_SearchesInCurrentDirectory And _pcdInfo.PCDSearchOptions.RecallAlignment_SearchesInUserDirectory Then
 
                             ' When both are enabled, look in the part program's folder first and
                             ' fall back to the install location if the file is not there.
-                            If PCDLicenseInfo.PCDSearchOptions.RecallAlignment_SearchesInCurrentDirectoryFirst Then
+                            If _pcdInfo.PCDSearchOptions.RecallAlignment_SearchesInCurrentDirectoryFirst Then
 
                                 strSearchFolder = strFileSearchFolder
 
@@ -160,7 +160,7 @@ Partial Class MainWindow
                         Else
                             ' None of the combinations above matched, so the documents folder is
                             ' used.
-                            strSearchFolder = PCDLicenseInfo.PCDDocumentFilesFolder
+                            strSearchFolder = _pcdInfo.PCDDocumentFilesFolder
                         End If
 
                         ' The file in the search folder
@@ -185,7 +185,7 @@ Partial Class MainWindow
         Catch ex As Exception
             ' The whole loop is inside this Try, so one failing file stops the copying of all
             ' later files in the list.
-            GLOBAL_ERROR_HANDLER.LogError(ex, "BW_CopySubroutine_DoWork")
+            ErrorLogger.LogError(ex, "BW_CopySubroutine_DoWork")
         End Try
 
     End Sub
@@ -269,10 +269,10 @@ Partial Class MainWindow
                         Else
 
                             ' -- The file is relative to the folder of the part program
-                            LocalPartProgramFileInfo = New FileInfo(PCDcurrentPartProgram.FullName)
+                            LocalPartProgramFileInfo = New FileInfo(_partProgram.FullName)
 
                             ' A relative entry is resolved against the part program's folder.
-                            ' PCDcurrentPartProgram must be set here, or the exception is logged
+                            ' _partProgram must be set here, or the exception is logged
                             ' and the remaining entries are not copied.
                             AssociatedFileToMove = New FileInfo(LocalPartProgramFileInfo.DirectoryName & "\" & item)
 
@@ -305,7 +305,7 @@ Partial Class MainWindow
 
         Catch ex As Exception
             ' A failure on one entry ends the loop. Entries already copied stay in place.
-            GLOBAL_ERROR_HANDLER.LogError(ex, "BW_CopyOnlyTheAssociatedFiles")
+            ErrorLogger.LogError(ex, "BW_CopyOnlyTheAssociatedFiles")
         End Try
 
     End Sub
@@ -329,7 +329,7 @@ Partial Class MainWindow
 
             ' IsChecked is nullable. An indeterminate (Nothing) state counts as unchecked, so
             ' nothing runs.
-            If (Me.StackPanelOnline Is Nothing = False AndAlso Me.cbx_AssociatedReportingFiles.IsChecked) AndAlso Me.AssociatedReportingFilesAvailable Then
+            If (Me.StackPanelOnline Is Nothing = False AndAlso Me.cbx_AssociatedReportingFiles.IsChecked) AndAlso Me._commonDocumentsDefault Then
 
                 ' Set the UI to busy and some Animating Effects
                 With cbx_AssociatedReportingFiles
@@ -338,10 +338,10 @@ Partial Class MainWindow
                     .Background = Brushes.DarkOrange
                 End With
 
-                Storyboard.SetTargetName(BusyAnimation, cbx_AssociatedReportingFiles.Name)
+                Storyboard.SetTargetName(_progressAnimation, cbx_AssociatedReportingFiles.Name)
                 ' The storyboard is started as controllable on the checkbox so the Stop in the
                 ' Finally block can halt it on that same element.
-                BusyStoryboard.Begin(cbx_AssociatedReportingFiles, True)
+                _busyStoryboard.Begin(cbx_AssociatedReportingFiles, True)
 
                 ' Create a new Background Worker. We need to create a New on every time we create a worker
                 BW_CopySubroutine = New BackgroundWorker()
@@ -353,24 +353,24 @@ Partial Class MainWindow
                 BW_CopySubroutine.WorkerSupportsCancellation = True
 
                 ' Wire the EventHandler to the ReportProgress
-                AddHandler BW_CopySubroutine.ProgressChanged, AddressOf BW_AssociatedReportingFiles_ProgressChanged
+                AddHandler BW_CopySubroutine.ProgressChanged, AddressOf OnWorkerProgressChanged
 
                 ' Wire the EventHandler to the RunWorkCompleted
-                AddHandler BW_CopySubroutine.RunWorkerCompleted, AddressOf BW_AssociatedReportingFiles_RunWorkerCompleted
+                AddHandler BW_CopySubroutine.RunWorkerCompleted, AddressOf bgwGetData_RunWorkerCompleted
 
                 ' Wire the Event to the DoWork
-                AddHandler BW_CopySubroutine.DoWork, AddressOf BW_AssociatedReportingFiles_DoWork
+                AddHandler BW_CopySubroutine.DoWork, AddressOf CopyReportFiles
 
                 ' Run the Workder
                 BW_CopySubroutine.RunWorkerAsync(cbx_AssociatedReportingFiles)
 
                 ' 
                 While BW_CopySubroutine.IsBusy
-                    DelayDisplayLoop()
+                    System.Windows.Forms.Application.DoEvents()
                 End While
 
                 ' Then the busy look can be removed.
-                If Not Me.ExitAssociatedReportingBecauseOfError Then
+                If Not Me._hasFailed Then
                     With cbx_AssociatedReportingFiles
                         .Foreground = Brushes.Black
                         .BorderBrush = Brushes.Black
@@ -381,12 +381,12 @@ Partial Class MainWindow
             End If
 
         Catch ex As Exception
-            GLOBAL_ERROR_HANDLER.LogError(ex, "BW_CreatinfgZipArchive")
+            ErrorLogger.LogError(ex, "BW_CreatinfgZipArchive")
 
         Finally
 
             ' Stop the Animating Effects
-            BusyStoryboard.Stop(cbx_AssociatedReportingFiles)
+            _busyStoryboard.Stop(cbx_AssociatedReportingFiles)
 
             ' Set the BW back to Nothing
             Me.BW_CopySubroutine = Nothing
@@ -415,7 +415,7 @@ Partial Class MainWindow
             ' If the Cbx_ is Checked
             If cbx_7ZArchive.IsChecked Then
 
-                OutputLogging("Create_The_.prtz_Compress_File")
+                Trace.WriteLine("Create_The_.prtz_Compress_File")
 
                 ' Set to Busy
                 With cbx_7ZArchive
@@ -424,8 +424,8 @@ Partial Class MainWindow
                     .Background = Brushes.DarkOrange
                 End With
 
-                Storyboard.SetTargetName(BusyAnimation, cbx_7ZArchive.Name)
-                BusyStoryboard.Begin(cbx_7ZArchive, True)
+                Storyboard.SetTargetName(_progressAnimation, cbx_7ZArchive.Name)
+                _busyStoryboard.Begin(cbx_7ZArchive, True)
 
                 ' Create only one instance -- This routine can be call multiples. 
                 BW_ArchiveFile = New BackgroundWorker()
@@ -437,19 +437,19 @@ Partial Class MainWindow
                 BW_ArchiveFile.WorkerSupportsCancellation = True
 
                 ' Wire the EventHandler to the ReportProgress
-                AddHandler BW_ArchiveFile.ProgressChanged, AddressOf BW_CreatinfgZipArchive_ProgressChanged
+                AddHandler BW_ArchiveFile.ProgressChanged, AddressOf AnimateProgress
 
                 ' Wire the EventHandler to the RunWorkCompleted
-                AddHandler BW_ArchiveFile.RunWorkerCompleted, AddressOf BW_CreatinfgZipArchive_RunWorkerCompleted
+                AddHandler BW_ArchiveFile.RunWorkerCompleted, AddressOf OnExportCompleted
 
                 ' Wire the Event to the DoWork
-                AddHandler BW_ArchiveFile.DoWork, AddressOf BW_CreatinfgZipArchive_DoWork
+                AddHandler BW_ArchiveFile.DoWork, AddressOf DoBackgroundWork
 
                 ' The bar stays indeterminate while zipping, and Maximum is only set when a
                 ' command list is loaded.
-                With Me.PGB
+                With Me.ExportProgressBar
                     .IsIndeterminate = True
-                    If PCDCommands IsNot Nothing Then .Maximum = PCDCommands.Count
+                    If _commands IsNot Nothing Then .Maximum = _commands.Count
                     .Value = 0
                 End With
 
@@ -460,11 +460,11 @@ Partial Class MainWindow
 
                 ' 
                 While BW_ArchiveFile.IsBusy
-                    DelayDisplayLoop()
+                    System.Windows.Forms.Application.DoEvents()
                 End While
 
                 ' Then the busy look can be removed.
-                If Not Me.ExitBecauseOfError Then
+                If Not Me._isArchiving Then
                     With cbx_7ZArchive
                         .Foreground = Brushes.Black
                         .BorderBrush = Brushes.Black
@@ -475,11 +475,11 @@ Partial Class MainWindow
             End If
 
         Catch threadEx As Exception
-            GLOBAL_ERROR_HANDLER.LogError(threadEx, "CreateAZipArchive")
+            ErrorLogger.LogError(threadEx, "CreateAZipArchive")
         Finally
             ' This always runs, even on an exception, so the busy animation never keeps going
             ' after the routine returns.
-            BusyStoryboard.Stop(cbx_7ZArchive)
+            _busyStoryboard.Stop(cbx_7ZArchive)
             BW_ArchiveFile = Nothing
         End Try
 
@@ -505,23 +505,23 @@ Partial Class MainWindow
             If cbx_7ZArchive.IsChecked Then
 
                 ' Create a file info of the file we are trying to find.
-                ZipFileNameFileInfo = New FileInfo(Me.SaveFileName)
+                ZipFileNameFileInfo = New FileInfo(Me._archivePath)
 
-                ' Post-processing needs an existing archive at SaveFileName. If none is there,
+                ' Post-processing needs an existing archive at _archivePath. If none is there,
                 ' nothing runs and nothing is logged.
                 If ZipFileNameFileInfo IsNot Nothing AndAlso ZipFileNameFileInfo.Exists Then
 
-                    OutputLogging("Post.Processing.File")
+                    Trace.WriteLine("Post.Processing.File")
 
                     ' The post processor
-                    PostProcessorFileName = CStr(CType(Application.Current, Application).GetApplicationFolder()) & "\PostProcess.exe"
+                    PostProcessorFileName = CStr(CType(Application.Current, Application).GetAssemblyInfo().DirectoryName) & "\PostProcess.exe"
                     PostProcessorFileName = PostProcessorFileName.Replace("\\", "\")
 
                     ' The archive path is quoted so a path with spaces reaches the tool as one
                     ' argument.
-                    PostProcessorCommand = PostProcessorFileName & " """ & Me.SaveFileName & """"
+                    PostProcessorCommand = PostProcessorFileName & " """ & Me._archivePath & """"
 
-                    OutputLogging("Calling the Post Processor -- " & PostProcessorCommand)
+                    Trace.WriteLine("Calling the Post Processor -- " & PostProcessorCommand)
 
                     PostProcessorFileInfo = New FileInfo(PostProcessorFileName)
 
@@ -531,18 +531,18 @@ Partial Class MainWindow
                         ' With Wait set to False, Shell returns as soon as the process starts.
                         ' ReturnValue is its process ID, not an exit code, so "Post Processing
                         ' Finished" below only means the tool was launched.
-                        ReturnValue = Shell(PostProcessorCommand, AppWinStyle.NormalFocus, False)
-                        OutputLogging("Return -- " & ReturnValue.ToString())
+                        ReturnValue = Interaction.Shell(PostProcessorCommand, AppWinStyle.NormalFocus, False)
+                        Trace.WriteLine("Return -- " & ReturnValue.ToString())
                     End If
 
-                    OutputLogging("Post Processing Finished")
+                    Trace.WriteLine("Post Processing Finished")
 
                 End If
 
             End If
 
         Catch ex As Exception
-            GLOBAL_ERROR_HANDLER.LogError(ex, "RemotePostProcessTheArchive")
+            ErrorLogger.LogError(ex, "RemotePostProcessTheArchive")
         End Try
 
     End Sub

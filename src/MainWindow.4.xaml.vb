@@ -86,7 +86,7 @@ Partial Public Class MainWindow
             End If
 
         Catch ex As Exception
-            ExceptionHandling(ex, "Copy All Part Program Associated Files")
+            ErrorLogger.LogError(ex, "Copy All Part Program Associated Files")
 
         Finally
             ExportProgressBar.IsIndeterminate = False
@@ -104,7 +104,7 @@ Partial Public Class MainWindow
         Try
 
             'Declare variables
-            OutputWindowAppendText("Checking the Probe list...")
+            Trace.WriteLine("Checking the Probe list...")
 
             Dim strPPPathAndFilename As String = Nothing
             Dim strPPPathOnly As String = Nothing
@@ -132,7 +132,7 @@ Partial Public Class MainWindow
 
                         ' An empty program file name makes FileInfo throw, which ends the whole
                         ' probe copy in the Catch.
-                        Dim fi As New IO.FileInfo(_partProgram.Filename)
+                        Dim fi As New IO.FileInfo(_partProgram.FullName)
                         Dim di As New DirectoryInfo(fi.DirectoryName)
                         strPPPathOnly = di.FullName
 
@@ -203,7 +203,7 @@ Partial Public Class MainWindow
                         ' Overwrites an earlier copy of the same name in the export folder.
                         alignmentfileinfo.CopyTo(strProbeFileFullname, True)
 
-                        OutputWindowAppendText(
+                        Trace.WriteLine(
                             "Probe file , """ & alignmentfileinfo.FullName & """ , has been copied to: " & strProbeFileFullname)
 
                     End If
@@ -215,7 +215,7 @@ Partial Public Class MainWindow
         Catch ex As Exception
 
             ' One failing file stops all remaining ones.
-            ExceptionHandling(ex, "Copy the probe files")
+            ErrorLogger.LogError(ex, "Copy the probe files")
 
         End Try
 
@@ -227,7 +227,7 @@ Partial Public Class MainWindow
 
         Try
 
-            OutputWindowAppendText("Copying the Alignments...")
+            Trace.WriteLine("Copying the Alignments...")
 
             Dim strPPPathAndFilename As String = Nothing
             Dim strPPPathOnly As String = Nothing
@@ -243,7 +243,7 @@ Partial Public Class MainWindow
 
                 ' Only the alignment option counts here, unlike the probe search above.
                 If _pcdInfo.PCDSearchOptions.RecallAlignment_SearchesInCurrentDirectory AndAlso _partProgram IsNot Nothing Then
-                    Dim fi As New IO.FileInfo(_partProgram.Filename)
+                    Dim fi As New IO.FileInfo(_partProgram.FullName)
                     If fi IsNot Nothing Then
                         strPPPathOnly = fi.DirectoryName
                     End If
@@ -305,7 +305,7 @@ Partial Public Class MainWindow
 
                         alignmentfileinfo.CopyTo(strAlignmentFileFullname, True)
 
-                        OutputWindowAppendText(
+                        Trace.WriteLine(
                             "Alignment file , """ & alignmentfileinfo.FullName & """ , has been copied to: " &
                             strAlignmentFileFullname)
 
@@ -318,7 +318,7 @@ Partial Public Class MainWindow
         Catch ex As Exception
 
             ' One failing file stops all remaining alignments.
-            ExceptionHandling(ex, "Copy the alignment files")
+            ErrorLogger.LogError(ex, "Copy the alignment files")
 
         End Try
 

@@ -146,12 +146,12 @@ Partial Public Class MainWindow
             TempSubroutinesDirectory = CStr(My.Computer.Registry.GetValue(TempPath, "SubroutinePath", Nothing))
             CopyTheSubroutineFiles()
 
-            CopySelectedFiles(_dataFiles)
-            CopySelectedFiles(_extraFiles)
+            CopyOnlyTheAssociatedFiles(_dataFiles)
+            CopyOnlyTheAssociatedFiles(_extraFiles)
 
         Catch ex As Exception
             _hasError = True
-            LogException(ex, "Problem Running Background Worker #1 Doing Work!")
+            ErrorLogger.LogError(ex, "Problem Running Background Worker #1 Doing Work!")
             PlayError()
         Finally
             worker = Nothing
@@ -161,13 +161,13 @@ Partial Public Class MainWindow
         Try
             ' Error is checked before Cancelled, and a cancelled run also sets _hasError.
             If Not p.Error Is Nothing Then
-                PCDMISMessageBox.Show(p.Error.Message)
+                MessageBox.Show(p.Error.Message)
             ElseIf p.Cancelled Then
-                PCDMISMessageBox.Show("Operation Canceled", "Canceled", MessageBoxButton.OK, MessageBoxImage.Information)
+                MessageBox.Show("Operation Canceled", "Canceled", MessageBoxButton.OK, MessageBoxImage.Information)
                 _hasError = True
             End If
         Catch ex As Exception
-            LogException(ex, "Problem Running Background Worker #1 After Doing Work!")
+            ErrorLogger.LogError(ex, "Problem Running Background Worker #1 After Doing Work!")
             PlayError()
         Finally
             ' These resets run even when showing the message throws.
@@ -218,7 +218,7 @@ Partial Public Class MainWindow
                     End With
             End Select
         Catch ex As Exception
-            LogException(ex, "Problem Reporting Progress of Background Worker #1!")
+            ErrorLogger.LogError(ex, "Problem Reporting Progress of Background Worker #1!")
             PlayError()
         End Try
     End Sub
@@ -287,7 +287,7 @@ Partial Public Class MainWindow
             ' "C:\Out\Part1.prt\ReportFiles\" turns into "C:\Out\Part1\\ReportFiles\" and report
             ' files get a folder per program.
             TempString = Replace(TempString, ".prt", "\")
-            Log("Export folder: " & TempString)
+            Trace.WriteLine("Export folder: " & TempString)
             NewDir = New DirectoryInfo(TempString)
 
             If NewDir.Exists = False Then
@@ -325,13 +325,13 @@ Partial Public Class MainWindow
 
                     If NewFileInfo.Exists = True Then
                         NewFileInfo.CopyTo(TempString5, True)
-                        Log(" +" & NewFileInfo.FullName)
+                        Trace.WriteLine(" +" & NewFileInfo.FullName)
                     End If
 
                     ' Files copied before cancellation stay in the export folder.
                     If Worker.CancellationPending Then
                         e.Cancel = True
-                        Log("Cancelled: " & e.Cancel.ToString())
+                        Trace.WriteLine("Cancelled: " & e.Cancel.ToString())
                         Return
                     End If
 
@@ -341,12 +341,26 @@ Partial Public Class MainWindow
         Catch ex As Exception
             ' The failure is recorded in _hasFailed instead of reaching RunWorkerCompleted.
             _hasFailed = True
-            LogException(ex, "Problem Running Background Worker #2 Doing Work!")
+            ErrorLogger.LogError(ex, "Problem Running Background Worker #2 Doing Work!")
             PlayError()
         Finally
             Worker = Nothing
         End Try
 
+    End Sub
+
+    ''' <summary>
+    ''' The file that a report command's text names: the text without quotes and outer blanks, or
+    ''' Nothing when that is no file name with an extension.
+    ''' </summary>
+    Private Function RemovePLine(ByVal text As String) As String
+        Dim fileName As String = text.Replace("""", "").Trim()
+        If Path.HasExtension(fileName) Then Return fileName
+        Return Nothing
+    End Function
+
+    Private Sub PlayError()
+        System.Media.SystemSounds.Hand.Play()
     End Sub
 
 End Class

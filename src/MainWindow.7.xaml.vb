@@ -17,15 +17,15 @@ Partial Public Class MainWindow
     Private Sub bgwGetData_RunWorkerCompleted(ByVal o As Object, ByVal p As RunWorkerCompletedEventArgs)
         Try
             If p.Error IsNot Nothing Then
-                ShowException(FormatExceptionMessage(p.Error))
+                MessageBox.Show(p.Error.Message)
                 Return
             End If
             ' Error is checked before Cancelled, so a failed run shows the exception and never
             ' the cancel message.
             If p.Cancelled Then
-                Common.MessageBoxInfo(
-                    "End User",
+                MessageBox.Show(
                     "The function CleanPCDFROLDER has been canceled" & vbCrLf & vbCrLf,
+                    "End User",
                     MessageBoxButton.OK,
                     MessageBoxImage.Information
                 )
@@ -35,13 +35,13 @@ Partial Public Class MainWindow
             lbl_Status.Content = ""
             Return
         Catch ex As Exception
-            LogToFile(ex, "")
+            ErrorLogger.LogError(ex, "")
             Return
         Finally
-            ' Finally also runs after the early Returns above, so the worker is restarted
-            ' after an error, a cancellation or success alike.
+            ' Finally also runs after the early Returns above, so the host window is shown
+            ' again after an error, a cancellation or success alike.
             If _pcdApplication IsNot Nothing Then
-                StartStopBGW(_pcdApplication, True)
+                _pcdApplication.Visible = True
             End If
             lbl_Status.Content = ""
         End Try
@@ -71,7 +71,7 @@ Partial Public Class MainWindow
                 .Value = p.ProgressPercentage
             End With
         Catch ex As Exception
-            LogToFile(ex, "")
+            ErrorLogger.LogError(ex, "")
         End Try
     End Sub
 
@@ -94,7 +94,7 @@ Partial Public Class MainWindow
                 ProcessFilePath.Delete()
             End If
 
-            Dim Desktop As String = Environment.ExpandEnvironmentVariables(DirectCast(Application.Current, Application).GetAssemblyInfo())
+            Dim Desktop As String = Environment.ExpandEnvironmentVariables(DirectCast(Application.Current, Application).GetAssemblyInfo().DirectoryName & "\")
             Desktop = Desktop & "..\PC_DMIS_PRT.exe"
             Desktop = Replace(Desktop, "", "")
             Dim strArguement As String = Desktop & " /RegistryPath " & _archivePath & " /OpenDirectory " & _exportDirectory.ToString() & ""
@@ -107,15 +107,15 @@ Partial Public Class MainWindow
 
             strArguement = Replace(strArguement, "", "")
 
-            LogBatch("[BATCH]" & strArguement)
+            Trace.WriteLine("[BATCH]" & strArguement)
             ' Wait is True and no timeout is given, so this blocks the worker thread until the
             ' tool exits. Cancellation is only checked after that, so a cancel request cannot
             ' stop a running tool.
-            Dim intReturnValue As Integer = Shell(strArguement, AppWinStyle.NormalFocus, True)
+            Dim intReturnValue As Integer = Interaction.Shell(strArguement, AppWinStyle.NormalFocus, True)
 
             ' Log the batch that was processed
-            LogBatch("[BATCH] (PC_DMIS_PRT.exe).The return code was: " & intReturnValue.ToString())
-            LogBatch("[LOG] Cleaning of the PC_DMIS_PRT.exe batch is finished")
+            Trace.WriteLine("[BATCH] (PC_DMIS_PRT.exe).The return code was: " & intReturnValue.ToString())
+            Trace.WriteLine("[LOG] Cleaning of the PC_DMIS_PRT.exe batch is finished")
 
             ' mark the work as cancelled when a cancellation is pending
             If bgwAsync.CancellationPending Then
@@ -125,7 +125,7 @@ Partial Public Class MainWindow
         Catch ex As Exception
             ' A failure sets the same flag that OnExportCompleted sets on cancellation.
             _isArchiving = True
-            LogToFile(ex, "")
+            ErrorLogger.LogError(ex, "")
             Return
         End Try
     End Sub
@@ -133,13 +133,13 @@ Partial Public Class MainWindow
     Private Sub OnExportCompleted(ByVal o As Object, ByVal p As RunWorkerCompletedEventArgs)
         Try
             If p.Error IsNot Nothing Then
-                ShowException(FormatExceptionMessage(p.Error))
+                MessageBox.Show(p.Error.Message)
                 Return
             End If
             If p.Cancelled Then
-                Common.MessageBoxInfo(
-                    "End User",
+                MessageBox.Show(
                     "The function CleanPCDFROLDER has been canceled" & vbCrLf & vbCrLf,
+                    "End User",
                     MessageBoxButton.OK,
                     MessageBoxImage.Information
                 )
@@ -148,12 +148,12 @@ Partial Public Class MainWindow
             End If
             Return
         Catch ex As Exception
-            LogToFile(ex, "")
+            ErrorLogger.LogError(ex, "")
             Return
         Finally
             ' This stops the progress animation whether the export succeeded, failed or was
             ' cancelled.
-            ExportProgressBar.BasicProgressAsync(False)
+            ExportProgressBar.IsIndeterminate = False
             lbl_Status.Content = String.Empty
         End Try
     End Sub
@@ -182,10 +182,10 @@ Partial Public Class MainWindow
                 End If
             End If
 
-            ExportProgressBar.BasicProgressAsync(True)
+            ExportProgressBar.IsIndeterminate = True
             ExportProgressBar.BeginAnimation(RangeBase.ValueProperty, New DoubleAnimation())
         Catch ex As Exception
-            LogToFile(ex, "")
+            ErrorLogger.LogError(ex, "")
         End Try
     End Sub
 #End Region

@@ -57,28 +57,6 @@ Partial Public Class MainWindow
     Private _applicationPath As String
     Private _logFilePath As String
 
-    Friend WithEvents LayoutRoot As Grid
-    Friend WithEvents TabControl_All As TabControl
-    Friend WithEvents MainGrid As Grid
-    Friend WithEvents cbx_ExportRegistrySettings As CheckBox
-    Friend WithEvents cbx_CollectTheDatFiles As CheckBox
-    Friend WithEvents cbx_CollectTheUserFiles As CheckBox
-    Friend WithEvents cbx_CommonDocumentsFolder As CheckBox
-    Friend WithEvents cbx_DebugFile As CheckBox
-    Friend WithEvents cbx_ReportingFolder As CheckBox
-    Friend WithEvents StackPanelOnline As StackPanel
-    Friend WithEvents cbx_ActivePP As CheckBox
-    Friend WithEvents cbx_AssociatedFiles As CheckBox
-    Friend WithEvents cbx_AssociatedReportingFiles As CheckBox
-    Friend WithEvents cbx_7ZArchive As CheckBox
-    Friend WithEvents SecondaryProgressBar As ProgressBar
-    Friend WithEvents Text_PGB2 As TextBlock
-    Friend WithEvents ExportProgressBar As ProgressBar
-    Friend WithEvents lbl_Status As Label
-    Friend WithEvents btn_Cancel As Button
-    Friend WithEvents btn_Close As Button
-    Friend WithEvents btn_OK As Button
-
     Private _isBusy As Boolean
 
     Private Declare Function IsWow64Process Lib "kernel32" (ByVal hProcess As Long, ByRef wow64Process As Long) As Long
@@ -103,9 +81,9 @@ Partial Public Class MainWindow
                 ' Replace collapses every doubled separator left when the folder segments are
                 ' joined, not just the first.
                 Me._logFilePath = Replace(Me._logFilePath, "\\", "\")
-                ' FileMode.Create overwrites the previous run's log. The folder is not created
-                ' here, so if it is missing the constructor jumps to the catch block and skips all
-                ' remaining setup.
+                ' FileMode.Create overwrites the previous run's log. The folder is created first,
+                ' since it is missing on the first run.
+                logDirectory.Create()
                 ErrorLogger.LogStream = New FileStream(Me._logFilePath, FileMode.Create)
                 ErrorLogger.Listener = New TextWriterTraceListener(ErrorLogger.LogStream)
                 Trace.Listeners.Add(ErrorLogger.Listener)
@@ -285,6 +263,13 @@ Partial Public Class MainWindow
             ErrorLogger.LogError(ex, "An error occurred while updating the checkboxes.")
         End Try
     End Sub
+
+    ''' <summary>
+    ''' The name of the operating system.
+    ''' </summary>
+    Private Function Get_OS_NAME() As String
+        Return My.Computer.Info.OSFullName
+    End Function
 
 #End Region
 
