@@ -177,6 +177,55 @@ Partial Public Class MainWindow
 #End Region
 
 #Region " Form Related Methods"
+    ''' <summary>
+    ''' Runs the checked steps in order; each does its work only when its box is checked.
+    ''' </summary>
+    Private Sub OnOkClick(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles btn_OK.Click
+        If Me._isBusy Then Return
+        Try
+            Me._isBusy = True
+            Me.btn_Cancel.Visibility = Visibility.Visible
+            Me.ExportProgressBar.Visibility = Visibility.Visible
+            Me.UpdateCheckBoxStyles()
+            Me._isCollecting = False
+            Me._activePpSucceeded = False
+            Me._hasError = False
+            Me._hasFailed = False
+            Me._isArchiving = False
+
+            Me.CreateRegFilesInTheCurrentFolder()
+            Me.CopyTheCalibrationAndSetupFiles()
+            Me.CopyTheUserFiles()
+            Me.CopyTheCommonDocumentsFolder()
+            Me.CopyTheDebugFile()
+            Me._CopyTheReportingFolder()
+            Me.CopyTheCurrentPartProgramm()
+            Me.CopyAllPPAssociatedFiles()
+            Me.BW_CreatingAssociatedReportsFilesAndCopyToNewFolder()
+            Me.CreateAZipArchive()
+            Me.RemotePostProcessTheArchive()
+        Catch ex As Exception
+            ErrorLogger.LogError(ex, "An error occurred during the run.")
+        Finally
+            Me._isBusy = False
+            Me.btn_Cancel.Visibility = Visibility.Collapsed
+            Me.ExportProgressBar.Visibility = Visibility.Hidden
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Asks the worker of the running step to cancel.
+    ''' </summary>
+    Private Sub OnCancelClick(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles btn_Cancel.Click
+        For Each worker As BackgroundWorker In {Me._archiveWorker, Me._activePpWorker, Me.BGW_CopyPP_AssociatedFiles, Me.BW_CopySubroutine, Me.BW_ArchiveFile}
+            If worker IsNot Nothing AndAlso worker.IsBusy Then worker.CancelAsync()
+        Next
+    End Sub
+
+    Private Sub OnCloseClick(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles btn_Close.Click
+        Me.Close()
+    End Sub
+
     Private Sub OnWindowSizeChanged(ByVal sender As Object, ByVal e As System.Windows.SizeChangedEventArgs) Handles Me.SizeChanged
         Try
 
