@@ -23,7 +23,7 @@ Namespace PCDInfoNS
                     Dim text As String = line.Substring(separator + 1).Trim()
                     For Each target As Object In {Me, PCDSearchOptions}
                         Dim field As Reflection.FieldInfo = target.GetType().GetField(name)
-                        If field IsNot Nothing AndAlso Not field.IsInitOnly Then field.SetValue(target, Convert.ChangeType(text, field.FieldType))
+                        If field IsNot Nothing Then field.SetValue(target, Convert.ChangeType(text, field.FieldType))
                     Next
                 End If
             Next
