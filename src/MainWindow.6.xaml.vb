@@ -133,7 +133,7 @@ Partial Public Class MainWindow
             Dim TempPath, TempDirectory, TempDatumShiftDirectory, TempSubroutinesDirectory As String
 
             ''' Check for the various support files and copy them if necessary
-            TempPath = "SOFTWARE\Wow6432Node\" + _pcdInfo.PCDRegistrySubkey + "\"
+            TempPath = "HKEY_LOCAL_MACHINE\SOFTWARE\Wow6432Node\" + _pcdInfo.PCDRegistrySubkey + "\"
             ' Collapses a doubled backslash where the subkey already starts or ends with one.
             TempPath = TempPath.Replace("\\", "\")
             ' A missing value yields Nothing.
