@@ -463,7 +463,7 @@ Partial Public Class MainWindow
         Dim worker As BackgroundWorker = TryCast(sender, BackgroundWorker)
         Dim reportingFolder As String = Path.Combine(_pcdInfo.PCDInstallFolder, "Reporting")
         Dim targetFolder As String = Path.Combine(_exportDirectory.FullName, "Reporting")
-        worker.ReportProgress(0, e)
+        worker.ReportProgress(0)
         My.Computer.FileSystem.CopyDirectory(reportingFolder, targetFolder, True)
         Trace.WriteLine(String.Concat("The reporting folder '", reportingFolder, "' has been successfully copied to the folder '", targetFolder, "'."))
         e.Cancel = worker.CancellationPending
@@ -477,7 +477,7 @@ Partial Public Class MainWindow
         Dim worker As BackgroundWorker = TryCast(sender, BackgroundWorker)
         Dim programFile As New FileInfo(_partProgram.FullName)
         Dim targetFile As String = Path.Combine(_exportDirectory.FullName, programFile.Name)
-        worker.ReportProgress(0, e)
+        worker.ReportProgress(0)
         programFile.CopyTo(targetFile, True)
         Trace.WriteLine(String.Concat("The active part program '", programFile.FullName, "' has been successfully copied to '", targetFile, "'."))
         e.Cancel = worker.CancellationPending
