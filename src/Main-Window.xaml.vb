@@ -241,15 +241,100 @@ Partial Public Class MainWindow
     End Function
 
     ''' <summary>
-    ''' Walks the subkeys depth-first and appends each one to DestListe in .reg text form. Each
-    ''' subkey gets a blank line and its own [key] header, followed by its values and then its own
-    ''' subkeys.
+    ''' Appends the values of SourceRegSubKey, then walks its subkeys depth-first and appends each
+    ''' one to DestListe in .reg text form. Each subkey gets a blank line and its own [key] header,
+    ''' followed by its values and then its own subkeys. False when a key could not be read in
+    ''' full.
     ''' </summary>
     Private Function ProcessSubKey(ByVal SourceRegSubKey As Microsoft.Win32.RegistryKey, ByRef DestListe As List(Of String)) As Boolean
 
         Dim m_Result As Boolean = False
 
+        Dim m_Complete As Boolean = True
+
         Try
+
+            'Values
+
+            For Each configurationItemValue As String In SourceRegSubKey.GetValueNames()
+
+                ' Unnamed default values are not written. Only String, DWord and Binary
+                ' kinds are exported; other kinds are skipped.
+                If Not configurationItemValue = "" Then
+
+                    Dim ValueKind As RegistryValueKind = SourceRegSubKey.GetValueKind(configurationItemValue)
+
+                    If ValueKind = RegistryValueKind.String Then
+
+                        ' Backslashes and quotes get a backslash before them because .reg
+                        ' string values treat a backslash as an escape.
+                        Dim value_string As String = Replace(Replace(SourceRegSubKey.GetValue(configurationItemValue).ToString(), "\", "\\"), """", "\""")
+
+                        DestListe.Add("""" & configurationItemValue & """" & "=" & """" & value_string & """")
+
+                    ElseIf ValueKind = RegistryValueKind.DWord Then
+
+                        Dim value_int As Integer = SourceRegSubKey.GetValue(configurationItemValue)
+                        ' Hex of an Integer gives two's-complement digits, so -1 becomes
+                        ' "FFFFFFFF". 255 becomes "ff" and is padded to "000000ff".
+                        Dim value_string As String = Hex(value_int)
+
+                        Dim value_string_dword As String = value_string.PadLeft(8, "0").ToLower()
+
+                        DestListe.Add("""" & configurationItemValue & """" & "=" & "dword" & ":" & value_string_dword)
+
+                    ElseIf ValueKind = RegistryValueKind.Binary Then
+
+                        Dim ArrayValue As Array = SourceRegSubKey.GetValue(configurationItemValue)
+
+                        Dim TempText As String = ("""" & configurationItemValue & """" & "=" & "hex" & ":")
+
+                        Dim TotalCharPerLine As Integer = 0
+
+                        Dim item As String
+
+                        Dim HexChar As String
+
+                        For Each item In ArrayValue
+
+                            ' Each byte becomes two lowercase digits and a comma, e.g. 10
+                            ' gives "0a,".
+                            HexChar = Hex(item).PadLeft(2, "0").ToLower() & ","
+
+                            ' Keeps each line below 80 characters. A trailing "\" marks
+                            ' the continuation, and the next line starts indented by two
+                            ' spaces.
+                            If ((TempText.Length + HexChar.Length) >= 79) Then
+
+                                TempText = TempText & "\"
+
+                                DestListe.Add(TempText)
+
+                                TempText = "  " & HexChar
+
+                            Else
+
+                                TempText = TempText & HexChar
+
+                            End If
+
+                        Next
+
+                        If TempText.Length > 2 Then
+
+                            ' Drops the trailing comma after the last byte; a value without
+                            ' bytes keeps "hex:".
+                            Dim short_text As String = TempText.TrimEnd(","c)
+
+                            DestListe.Add(short_text)
+
+                        End If
+
+                    End If
+
+                End If
+
+            Next
 
             'Subkeys
 
@@ -265,94 +350,15 @@ Partial Public Class MainWindow
 
                     DestListe.Add("[" & SubRegItem.ToString & "]")
 
-                    'Values
+                    m_Complete = ProcessSubKey(SubRegItem, DestListe) AndAlso m_Complete
 
-                    For Each configurationItemValue As String In SubRegItem.GetValueNames()
-
-                        ' Unnamed default values are not written. Only String, DWord and Binary
-                        ' kinds are exported; other kinds are skipped.
-                        If Not configurationItemValue = "" Then
-
-                            Dim ValueKind As RegistryValueKind = SubRegItem.GetValueKind(configurationItemValue)
-
-                            If ValueKind = RegistryValueKind.String Then
-
-                                ' Backslashes are doubled because .reg string values treat a
-                                ' backslash as an escape.
-                                Dim value_string As String = Replace(SubRegItem.GetValue(configurationItemValue).ToString(), "\", "\\")
-
-                                DestListe.Add("""" & configurationItemValue & """" & "=" & """" & value_string & """")
-
-                            ElseIf ValueKind = RegistryValueKind.DWord Then
-
-                                Dim value_int As Integer = SubRegItem.GetValue(configurationItemValue)
-                                ' Hex of an Integer gives two's-complement digits, so -1 becomes
-                                ' "FFFFFFFF". 255 becomes "ff" and is padded to "000000ff".
-                                Dim value_string As String = Hex(value_int)
-
-                                Dim value_string_dword As String = value_string.PadLeft(8, "0").ToLower()
-
-                                DestListe.Add("""" & configurationItemValue & """" & "=" & "dword" & ":" & value_string_dword)
-
-                            ElseIf ValueKind = RegistryValueKind.Binary Then
-
-                                Dim ArrayValue As Array = SubRegItem.GetValue(configurationItemValue)
-
-                                Dim TempText As String = ("""" & configurationItemValue & """" & "=" & "hex" & ":")
-
-                                Dim TotalCharPerLine As Integer = 0
-
-                                Dim item As String
-
-                                Dim HexChar As String
-
-                                For Each item In ArrayValue
-
-                                    ' Each byte becomes two lowercase digits and a comma, e.g. 10
-                                    ' gives "0a,".
-                                    HexChar = Hex(item).PadLeft(2, "0").ToLower() & ","
-
-                                    ' Keeps each line below 80 characters. A trailing "\" marks
-                                    ' the continuation, and the next line starts indented by two
-                                    ' spaces.
-                                    If ((TempText.Length + HexChar.Length) >= 79) Then
-
-                                        TempText = TempText & "\"
-
-                                        DestListe.Add(TempText)
-
-                                        TempText = "  " & HexChar
-
-                                    Else
-
-                                        TempText = TempText & HexChar
-
-                                    End If
-
-                                Next
-
-                                If TempText.Length > 2 Then
-
-                                    ' Drops the trailing comma after the last byte.
-                                    Dim short_text As String = TempText.Substring(0, TempText.Length - 1)
-
-                                    DestListe.Add(short_text)
-
-                                End If
-
-                            End If
-
-                        End If
-
-                    Next
-
-                    ProcessSubKey(SubRegItem, DestListe)
+                    SubRegItem.Close()
 
                 End If
 
             Next
 
-            m_Result = True
+            m_Result = m_Complete
 
         Catch ex As Exception
 
@@ -374,6 +380,9 @@ Partial Public Class MainWindow
         Try
 
             Dim regLines As New List(Of String)
+
+            ' False once a key could not be read in full.
+            Dim regComplete As Boolean = True
 
             If cbx_ExportRegistrySettings.IsChecked = True Then
 
@@ -433,7 +442,9 @@ Partial Public Class MainWindow
 
                     Debug.WriteLine("Registry key: " & regRootKey.ToString)
 
-                    ProcessSubKey(regRootKey, regLines)
+                    regComplete = ProcessSubKey(regRootKey, regLines)
+
+                    regRootKey.Close()
 
                     ' "_PRT_v_" keeps the machine-wide file apart from the per-user file below,
                     ' which uses "_v_". FileMode.Create overwrites an existing file of the same
@@ -482,7 +493,9 @@ Partial Public Class MainWindow
 
                     Debug.WriteLine("Registry key: " & regRootKey.ToString)
 
-                    ProcessSubKey(regRootKey, regLines)
+                    regComplete = ProcessSubKey(regRootKey, regLines) AndAlso regComplete
+
+                    regRootKey.Close()
 
                     ' ---   Registry- Export anlegen
 
@@ -518,6 +531,9 @@ Partial Public Class MainWindow
                     fs.Close()
 
                 End If
+
+                ' The files keep what could be read, but the export counts as failed.
+                If Not regComplete Then Throw New Exception("Not all registry values could be read.")
 
                 ' The colours are reset only when the export reaches this point. After an error,
                 ' the Finally block stops the animation but leaves the check box gray.

@@ -311,9 +311,11 @@ Partial Public Class MainWindow
                                 End If
 
                             Next
+                            mPCDVersion.Close()
 
                         End If
                     Next
+                    mSubKey.Close()
                 End If
 
 

@@ -175,16 +175,68 @@ Partial Public Class MainWindow
         Return result
     End Function
 
-    ''Collects the values of all subkeys of regData, recursively
+    ''Collects the values of regData and of all its subkeys, recursively
     Private Function CollectRegistryEntries(ByVal regData As RegistryKey,
                                             ByRef regFiles As List(Of String)) As Boolean
 
         ' Assume failure.
         Dim result As Boolean = False
+        Dim complete As Boolean = True
         Try
-            ' Every subkey gets a blank line and its own header, then its subkeys in turn. An
-            ' exception stops this level and returns False, but lines already added stay in
-            ' the list.
+            ' The values of this key come first, under the header its caller has added.
+            ' Walk through the values in the key
+            For Each val As String In regData.GetValueNames()
+                ' Check first if there is an empty value for the name
+                If val <> "" Then
+                    ' Kinds other than String, DWord and Binary are skipped without
+                    ' any line.
+                    Select Case regData.GetValueKind(val)
+                        ' If the value is a String, read it in as a String
+                        Case RegistryValueKind.String
+                            ''a '\' or '"' in the value needs to be escaped with a '\'
+                            Dim tmpStr As String = Replace(Replace(CStr(regData.GetValue(val)), "\", "\\"), """", "\""")
+                            regFiles.Add("""" & val & """=""" & tmpStr & """")
+
+                        Case RegistryValueKind.DWord
+                            Dim xValue As Integer = CInt(regData.GetValue(val))
+                            ' Hex of a negative Integer gives all 8 two's-complement
+                            ' digits (-1 gives FFFFFFFF). PadLeft fills short ones, so
+                            ' 255 becomes "000000ff".
+                            Dim xHexValue As String = Hex(xValue)
+                            Dim xs As String = xHexValue.PadLeft(8, "0"c).ToLower()
+                            regFiles.Add("""" & val & """=dword:" & xs)
+
+                        Case RegistryValueKind.Binary
+                            Dim data As System.Array = CType(regData.GetValue(val), System.Array)
+                            Dim valData As String = """" & val & """=hex:"
+                            For Each x As String In data
+                                'Every byte is written with 2 digits, as in the registry editor
+                                Dim value As String = Hex(x).PadLeft(2, "0"c).ToLower() & ","
+                                'Wrap long lines the way the registry editor does
+                                If valData.Length + value.Length >= 79 Then
+                                    valData = valData & "\"
+                                    regFiles.Add(valData)
+                                    valData = "  " & value
+                                Else
+                                    valData = valData & value
+                                End If
+                            Next
+                            ' This drops the comma after the last byte; a value without
+                            ' bytes keeps "hex:" as it is. A continuation line is always
+                            ' at least "  xx," long, so more than 2 characters remain.
+                            If valData.Length > 2 Then
+                                ' Drop the trailing comma
+                                Dim valCorrect As String = valData.TrimEnd(","c)
+                                regFiles.Add(valCorrect)
+                            End If
+                    End Select
+                End If
+            Next val
+
+            ' Every subkey gets a blank line and its own header, then its values and subkeys
+            ' in turn. An exception stops this level and returns False, but lines already
+            ' added stay in the list; a subkey that returns False makes this level return
+            ' False too.
             For Each subKey As String In regData.GetSubKeyNames()
                 ' If the subkey can't be opened, it is Nothing and is skipped.
                 Dim regSubKey As RegistryKey = regData.OpenSubKey(subKey)
@@ -193,61 +245,13 @@ Partial Public Class MainWindow
                     regFiles.Add("")
                     regFiles.Add("[" & regSubKey.Name & "]")
 
-                    ' Walk through the values in the key
-                    For Each val As String In regSubKey.GetValueNames()
-                        ' Check first if there is an empty value for the name
-                        If val <> "" Then
-                            ' Kinds other than String, DWord and Binary are skipped without
-                            ' any line.
-                            Select Case regSubKey.GetValueKind(val)
-                                ' If the value is a String, read it in as a String
-                                Case RegistryValueKind.String
-                                    ''a '\' in the value needs to be escaped with another '\'
-                                    Dim tmpStr As String = Replace(CStr(regSubKey.GetValue(val)), "\", "\\")
-                                    regFiles.Add("""" & val & """=""" & tmpStr & """")
-
-                                Case RegistryValueKind.DWord
-                                    Dim xValue As Integer = CInt(regSubKey.GetValue(val))
-                                    ' Hex of a negative Integer gives all 8 two's-complement
-                                    ' digits (-1 gives FFFFFFFF). PadLeft fills short ones, so
-                                    ' 255 becomes "000000ff".
-                                    Dim xHexValue As String = Hex(xValue)
-                                    Dim xs As String = xHexValue.PadLeft(8, "0"c).ToLower()
-                                    regFiles.Add("""" & val & """=dword:" & xs)
-
-                                Case RegistryValueKind.Binary
-                                    Dim data As System.Array = CType(regSubKey.GetValue(val), System.Array)
-                                    Dim valData As String = """" & val & """=hex:"
-                                    For Each x As String In data
-                                        'Every byte is written with 2 digits, as in the registry editor
-                                        Dim value As String = Hex(x).PadLeft(2, "0"c).ToLower() & ","
-                                        'Wrap long lines the way the registry editor does
-                                        If valData.Length + value.Length >= 79 Then
-                                            valData = valData & "\"
-                                            regFiles.Add(valData)
-                                            valData = "  " & value
-                                        Else
-                                            valData = valData & value
-                                        End If
-                                    Next
-                                    ' This drops the comma after the last byte. A continuation
-                                    ' line is always at least "  xx," long, so more than 2
-                                    ' characters remain.
-                                    If valData.Length > 2 Then
-                                        ' Drop the trailing comma
-                                        Dim valCorrect As String = valData.Substring(0, valData.Length - 1)
-                                        regFiles.Add(valCorrect)
-                                    End If
-                            End Select
-                        End If
-                    Next val
-
                     '  Check sub keys here
-                    CollectRegistryEntries(regSubKey, regFiles)
+                    complete = CollectRegistryEntries(regSubKey, regFiles) AndAlso complete
+                    regSubKey.Close()
                 End If
             Next subKey
 
-            result = True
+            result = complete
         Catch ex As System.Exception
             ErrorLogger.LogError(ex, "Error caught in RegistryBackup(ByVal intendedRegKey As RegistryKey) As Boolean ")
         End Try
@@ -265,6 +269,8 @@ Partial Public Class MainWindow
         Try
             Dim regFilesList As List(Of String)
             regFilesList = New List(Of String)
+            ' False once a key could not be read in full.
+            Dim complete As Boolean = True
 
             If cbx_ExportRegistrySettings.IsChecked Then
                 cbx_ExportRegistrySettings.IsEnabled = False
@@ -305,7 +311,8 @@ Partial Public Class MainWindow
                 If xRegFileData IsNot Nothing Then
                     regFilesList.Add("[" + xRegFileData.Name + "]")
                     Trace.WriteLine("Found registry :" & xRegFileData.Name)
-                    CollectRegistryEntries(xRegFileData, regFilesList)
+                    complete = CollectRegistryEntries(xRegFileData, regFilesList)
+                    xRegFileData.Close()
                     ' _exportDirectory is set only by ResolveSelectedFolder, so that has to
                     ' run and return True first.
                     xRegFileDataString = _exportDirectory.ToString() +
@@ -350,7 +357,8 @@ Partial Public Class MainWindow
                 If xRegFileData IsNot Nothing Then
                     regFilesList.Add("[" + xRegFileData.Name + "]")
                     Trace.WriteLine("Querying registry :" & xRegFileData.Name)
-                    CollectRegistryEntries(xRegFileData, regFilesList)
+                    complete = CollectRegistryEntries(xRegFileData, regFilesList) AndAlso complete
+                    xRegFileData.Close()
                     xRegFileDataString = _exportDirectory.ToString() +
                                          "\PCDLRN_HKCU"
 
@@ -377,9 +385,8 @@ Partial Public Class MainWindow
                     xFileStream2.Close()
                 End If
 
-                cbx_ExportRegistrySettings.IsEnabled = True
-                cbx_ExportRegistrySettings.Focusable = True
-                cbx_ExportRegistrySettings.Visibility = Visibility.Visible
+                ' The files keep what could be read, but the export counts as failed.
+                If Not complete Then Throw New Exception("Not all registry values could be read.")
 
                 Trace.WriteLine("Registry backup finished")
             End If
@@ -387,6 +394,9 @@ Partial Public Class MainWindow
             ErrorLogger.LogError(ex, "Registry Backup and File Creation Exception")
         Finally
             ' This runs even when the box is unchecked or the export failed.
+            cbx_ExportRegistrySettings.IsEnabled = True
+            cbx_ExportRegistrySettings.Focusable = True
+            cbx_ExportRegistrySettings.Visibility = Visibility.Visible
             ExportProgressBar.IsIndeterminate = False
             _busyStoryboard.Remove(cbx_ExportRegistrySettings)
         End Try

@@ -141,14 +141,12 @@ Partial Public Class MainWindow
                 For Each currentPP In _listOfPPFiles
                     'Make the full path to the file in the user folder
                     Dim copyToFolderAbsoluteFilePath As String = _userDocumentFilesFolder.FullName & "\" & currentPP
-                    copyToFolderAbsoluteFilePath = Replace(copyToFolderAbsoluteFilePath, "\\", "\")
+                    copyToFolderAbsoluteFilePath = CollapseDoubledSeparators(copyToFolderAbsoluteFilePath)
 
 
-                    ' The first branch handles current-directory-only. Current-directory-first
-                    ' with the user directory off does not match here or below, so it falls
-                    ' through to the documents folder.
+                    ' The first branch handles the current directory without the user directory,
+                    ' with or without current-directory-first.
                     If _PCDInfo.PCDSearchOptions.LoadProbe_SearchesInCurrentDirectory And
-                       Not _PCDInfo.PCDSearchOptions.LoadProbe_SearchesInCurrentDirectoryFirst And
                        Not _PCDInfo.PCDSearchOptions.LoadProbe_SearchesInUserDirectory Then
                         currentProbeFolder = currentDirectoryPath
 
@@ -165,7 +163,7 @@ Partial Public Class MainWindow
                             'Path to currentPP
                             currentProbeFolder = currentDirectoryPath
                             Dim testProbeFilePath As String = currentProbeFolder & "\" & currentPP
-                            testProbeFilePath = Replace(testProbeFilePath, "\\", "\")
+                            testProbeFilePath = CollapseDoubledSeparators(testProbeFilePath)
                             Dim testProbeFile As New FileInfo(testProbeFilePath)
 
                             'If the current program's folder doesn't have the probe in it, use the user probe folder
@@ -178,14 +176,13 @@ Partial Public Class MainWindow
                         End If
 
                     Else
-                        ' Any other combination, including neither option set, reads from the
-                        ' documents folder.
+                        ' With neither option set, this reads from the documents folder.
                         currentProbeFolder = _PCDInfo.PCDDocumentFilesFolder
                     End If
 
                     'Combine the probe folder with the probe name
                     defaultProbeFolderPath = currentProbeFolder & "\" & currentPP
-                    defaultProbeFolderPath = Replace(defaultProbeFolderPath, "\\", "\")
+                    defaultProbeFolderPath = CollapseDoubledSeparators(defaultProbeFolderPath)
 
                     'Use the path to get the file
                     copyFromFile = New FileInfo(defaultProbeFolderPath)
@@ -241,13 +238,12 @@ Partial Public Class MainWindow
                     Dim copyFromFile As FileInfo
                     'Make the full path to the file in the user folder
                     Dim copyToFolderAbsoluteFilePath As String = _userDocumentFilesFolder.FullName & "\" & currentPP
-                    copyToFolderAbsoluteFilePath = Replace(copyToFolderAbsoluteFilePath, "\\", "\")
+                    copyToFolderAbsoluteFilePath = CollapseDoubledSeparators(copyToFolderAbsoluteFilePath)
 
 
                     ' This uses the same folder rules as the probe copy, driven by the
                     ' RecallAlignment options.
                     If _PCDInfo.PCDSearchOptions.RecallAlignment_SearchesInCurrentDirectory And
-                       Not _PCDInfo.PCDSearchOptions.RecallAlignment_SearchesInCurrentDirectoryFirst And
                        Not _PCDInfo.PCDSearchOptions.RecallAlignment_SearchesInUserDirectory Then
                         currentAlignFolderPath = currentDirectoryPath
 
@@ -261,7 +257,7 @@ Partial Public Class MainWindow
                             'Path to currentPP
                             currentAlignFolderPath = currentDirectoryPath
                             Dim testAlignFilePath As String = currentAlignFolderPath & "\" & currentPP
-                            testAlignFilePath = Replace(testAlignFilePath, "\\", "\")
+                            testAlignFilePath = CollapseDoubledSeparators(testAlignFilePath)
                             Dim testAlignFile As New FileInfo(testAlignFilePath)
 
                             'If the current program's folder doesn't have the alignment in it, use the user alignment folder
@@ -279,7 +275,7 @@ Partial Public Class MainWindow
                     End If
 
                     defaultAlignFolderPath = currentAlignFolderPath & "\" & currentPP
-                    defaultAlignFolderPath = Replace(defaultAlignFolderPath, "\\", "\")
+                    defaultAlignFolderPath = CollapseDoubledSeparators(defaultAlignFolderPath)
                     copyFromFile = New FileInfo(defaultAlignFolderPath)
 
                     If copyFromFile.Exists Then

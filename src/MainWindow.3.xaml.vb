@@ -251,8 +251,10 @@ Partial Public Class MainWindow
                                     DebugFilesList.Add(CStr(Version.GetValue(j)))
                                 End If
                             Next
+                            Version.Close()
                         End If
                     Next
+                    pcdr.Close()
                 End If
 
                 Dim PCDSetupFilesFolder As New DirectoryInfo(_pcdInfo.PCDSetupFilesFolder)
@@ -415,9 +417,9 @@ Partial Public Class MainWindow
                     WaitFor1SecondToFreeTheGuiThread()
                 End While
 
-                ' The green colour depends on _activePpSucceeded being False once the worker has
+                ' The green colour depends on _activePpSucceeded being True once the worker has
                 ' finished.
-                If Not _activePpSucceeded Then
+                If _activePpSucceeded Then
 
                     With cbx_ActivePP
                         .Foreground = Media.Brushes.Green
@@ -488,7 +490,7 @@ Partial Public Class MainWindow
     End Sub
 
     Private Sub _ActivePartProgrammBackgroundWorker_RunWorkerCompleted(ByVal sender As Object, ByVal e As RunWorkerCompletedEventArgs)
-        If WorkerFailed(e) Then _activePpSucceeded = True
+        _activePpSucceeded = Not WorkerFailed(e)
     End Sub
 
     ''' <summary>

@@ -105,7 +105,7 @@ Partial Class MainWindow
 
                     ' Create the Destination Folder Path
                     strSaveFileName = _exportDirectory.ToString & "\Subroutines\"
-                    strSaveFileName = Replace(strSaveFileName, "\\", "\")
+                    strSaveFileName = CollapseDoubledSeparators(strSaveFileName)
 
                     SubroutineFolder = New DirectoryInfo(strSaveFileName)
 
@@ -127,7 +127,7 @@ Partial Class MainWindow
                     Else
 
                         ' Find the folder to search in
-                        If _pcdInfo.PCDSearchOptions.RecallAlignment_SearchesInCurrentDirectory And Not _pcdInfo.PCDSearchOptions.RecallAlignment_SearchesInCurrentDirectoryFirst And Not _pcdInfo.PCDSearchOptions.RecallAlignment_SearchesInUserDirectory Then
+                        If _pcdInfo.PCDSearchOptions.RecallAlignment_SearchesInCurrentDirectory And Not _pcdInfo.PCDSearchOptions.RecallAlignment_SearchesInUserDirectory Then
                             strSearchFolder = strFileSearchFolder
 
                         ElseIf _pcdInfo.PCDSearchOptions.RecallAlignment_SearchesInUserDirectory And Not _pcdInfo.PCDSearchOptions.RecallAlignment_SearchesInCurrentDirectory Then
@@ -143,7 +143,7 @@ Partial Class MainWindow
 
                                 ' If the file isn't in the current directory use the user directory
                                 strAlternateFile = strSearchFolder & "\" & strSourceFileName
-                                strAlternateFile = Replace(strAlternateFile, "\\", "\")
+                                strAlternateFile = CollapseDoubledSeparators(strAlternateFile)
 
                                 AlternateFileInfo = New FileInfo(strAlternateFile)
 
@@ -158,14 +158,13 @@ Partial Class MainWindow
                             End If
 
                         Else
-                            ' None of the combinations above matched, so the documents folder is
-                            ' used.
+                            ' Neither folder is searched, so the documents folder is used.
                             strSearchFolder = _pcdInfo.PCDDocumentFilesFolder
                         End If
 
                         ' The file in the search folder
                         strCheckForFile = strSearchFolder & "\" & strSourceFileName
-                        strCheckForFile = Replace(strCheckForFile, "\\", "\")
+                        strCheckForFile = CollapseDoubledSeparators(strCheckForFile)
 
                         FoundFileInfo = New FileInfo(strCheckForFile)
 
@@ -247,7 +246,7 @@ Partial Class MainWindow
                                         RootFolder & Path.DirectorySeparatorChar & _
                                         SubFolder
 
-                            WhereToSaveAssociatedFileDirectoryAsString = Replace(WhereToSaveAssociatedFileDirectoryAsString, "\\", "\")
+                            WhereToSaveAssociatedFileDirectoryAsString = CollapseDoubledSeparators(WhereToSaveAssociatedFileDirectoryAsString)
 
                             WhereToSaveAssociatedFileDirectoryInfo = New DirectoryInfo(WhereToSaveAssociatedFileDirectoryAsString)
 
@@ -260,7 +259,7 @@ Partial Class MainWindow
                             WhereToSaveAssociatedFileName = WhereToSaveAssociatedFileDirectoryInfo.FullName & Path.DirectorySeparatorChar &
                                                            AssociatedFileToMove.Name
 
-                            WhereToSaveAssociatedFileName = Replace(WhereToSaveAssociatedFileName, "\\", "\")
+                            WhereToSaveAssociatedFileName = CollapseDoubledSeparators(WhereToSaveAssociatedFileName)
 
                             ' Copy
                             AssociatedFileToMove.CopyTo(WhereToSaveAssociatedFileName, True)
@@ -281,7 +280,7 @@ Partial Class MainWindow
                                 ' The relative layout is kept under the save folder, so
                                 ' "Sub\x.txt" goes to <SelectedFolder>\Sub\x.txt.
                                 LocalCopyFileName = SelectedSaveFolder.FullName & "\" & item
-                                LocalCopyFileName = Replace(LocalCopyFileName, "\\", "\")
+                                LocalCopyFileName = CollapseDoubledSeparators(LocalCopyFileName)
 
                                 LocalCopyFileInfo = New FileInfo(LocalCopyFileName)
                                 LocalCopyDirectoryInfo = New DirectoryInfo(LocalCopyFileInfo.DirectoryName)
@@ -515,10 +514,11 @@ Partial Class MainWindow
 
                     ' The post processor
                     PostProcessorFileName = CStr(CType(Application.Current, Application).GetAssemblyInfo().DirectoryName) & "\PostProcess.exe"
-                    PostProcessorFileName = PostProcessorFileName.Replace("\\", "\")
+                    PostProcessorFileName = CollapseDoubledSeparators(PostProcessorFileName)
 
                     ' The archive path is quoted so a path with spaces reaches the tool as one
-                    ' argument.
+                    ' argument. The tool's own path is handed over apart from it, so spaces in
+                    ' that path can't start another program.
                     PostProcessorCommand = PostProcessorFileName & " """ & Me._archivePath & """"
 
                     Trace.WriteLine("Calling the Post Processor -- " & PostProcessorCommand)
@@ -528,10 +528,10 @@ Partial Class MainWindow
                     ' If PostProcess.exe is missing from the application folder, no process
                     ' starts, but "Post Processing Finished" is still logged.
                     If PostProcessorFileInfo IsNot Nothing AndAlso PostProcessorFileInfo.Exists Then
-                        ' With Wait set to False, Shell returns as soon as the process starts.
-                        ' ReturnValue is its process ID, not an exit code, so "Post Processing
-                        ' Finished" below only means the tool was launched.
-                        ReturnValue = Interaction.Shell(PostProcessorCommand, AppWinStyle.NormalFocus, False)
+                        ' Process.Start returns as soon as the process starts. ReturnValue is its
+                        ' process ID, not an exit code, so "Post Processing Finished" below only
+                        ' means the tool was launched.
+                        ReturnValue = Process.Start(PostProcessorFileName, """" & Me._archivePath & """").Id
                         Trace.WriteLine("Return -- " & ReturnValue.ToString())
                     End If
 

@@ -148,15 +148,14 @@ Partial Public Class MainWindow
                     Dim strProbeFile As String = probefile
 
                     Dim strProbeFileFullname As String = Me._exportDirectory.FullName & "\" & strProbeFile
-                    strProbeFileFullname = Replace(strProbeFileFullname, "\\", "\")
+                    strProbeFileFullname = CollapseDoubledSeparators(strProbeFileFullname)
 
-                    ' Search order for each file: current folder only (not first, not user) uses
+                    ' Search order for each file: current folder without user (first or not) uses
                     ' the program folder. User only uses the registry Directory. With both, the
                     ' program folder is tried first when flagged, falling back to Directory if the
-                    ' file is missing there; otherwise Directory is used. Any other combination,
-                    ' such as current-first without user, uses PCDDocumentFilesFolder.
+                    ' file is missing there; otherwise Directory is used. With neither, the
+                    ' PCDDocumentFilesFolder is used.
                     If _pcdInfo.PCDSearchOptions.LoadProbe_SearchesInCurrentDirectory And
-                        Not (_pcdInfo.PCDSearchOptions.LoadProbe_SearchesInCurrentDirectoryFirst) And
                         Not (_pcdInfo.PCDSearchOptions.LoadProbe_SearchesInUserDirectory) Then
 
                         strTheSearchPath = PathToSearchFirst
@@ -174,7 +173,7 @@ Partial Public Class MainWindow
                             strTheSearchPath = PathToSearchFirst
 
                             Dim strFirstSearchFile As String = strTheSearchPath & "\" & strProbeFile
-                            strFirstSearchFile = Replace(strFirstSearchFile, "\\", "\")
+                            strFirstSearchFile = CollapseDoubledSeparators(strFirstSearchFile)
                             Dim firstsearchfileinfo As New FileInfo(strFirstSearchFile)
 
                             ' The fallback to the registry directory happens only in this combined
@@ -193,7 +192,7 @@ Partial Public Class MainWindow
                     End If
 
                     strPPPathAndFilename = strTheSearchPath & "\" & strProbeFile
-                    strPPPathAndFilename = Replace(strPPPathAndFilename, "\\", "\")
+                    strPPPathAndFilename = CollapseDoubledSeparators(strPPPathAndFilename)
 
                     Dim alignmentfileinfo As New FileInfo(strPPPathAndFilename)
 
@@ -257,12 +256,11 @@ Partial Public Class MainWindow
                     Dim strAlignmentFile As String = align
 
                     Dim strAlignmentFileFullname As String = Me._exportDirectory.FullName & "\" & strAlignmentFile
-                    strAlignmentFileFullname = Replace(strAlignmentFileFullname, "\\", "\")
+                    strAlignmentFileFullname = CollapseDoubledSeparators(strAlignmentFileFullname)
 
                     ' Same decision table as for the probe files, driven by the RecallAlignment
                     ' options.
                     If _pcdInfo.PCDSearchOptions.RecallAlignment_SearchesInCurrentDirectory And
-                        Not (_pcdInfo.PCDSearchOptions.RecallAlignment_SearchesInCurrentDirectoryFirst) And
                         Not (_pcdInfo.PCDSearchOptions.RecallAlignment_SearchesInUserDirectory) Then
 
                         strTheSearchPath = PathToSearchFirst
@@ -280,7 +278,7 @@ Partial Public Class MainWindow
                             strTheSearchPath = PathToSearchFirst
 
                             Dim strFirstSearchFile As String = strTheSearchPath & "\" & strAlignmentFile
-                            strFirstSearchFile = Replace(strFirstSearchFile, "\\", "\")
+                            strFirstSearchFile = CollapseDoubledSeparators(strFirstSearchFile)
                             Dim firstsearchfileinfo As New FileInfo(strFirstSearchFile)
 
                             If Not firstsearchfileinfo.Exists Then
@@ -297,7 +295,7 @@ Partial Public Class MainWindow
                     End If
 
                     strPPPathAndFilename = strTheSearchPath & "\" & strAlignmentFile
-                    strPPPathAndFilename = Replace(strPPPathAndFilename, "\\", "\")
+                    strPPPathAndFilename = CollapseDoubledSeparators(strPPPathAndFilename)
 
                     Dim alignmentfileinfo As New FileInfo(strPPPathAndFilename)
 

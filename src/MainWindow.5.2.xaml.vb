@@ -67,7 +67,7 @@ Partial Public Class MainWindow
                     If lPRBFILE.Count > 0 Then
                         ' see if there are any duplicate probe files...
                         For Each sMember As String In lPRBFILE
-                            If probe.MasterFileName = sMember Then
+                            If probe.MasterFileName + ".prb" = sMember Then
                                 ' The probe file has previously been encountered.
                                 bNotMatch = False
                                 Exit For
@@ -107,7 +107,7 @@ Partial Public Class MainWindow
                             If lALIGNSTOCOPY.Count > 0 Then
                                 ' see if there are any duplicate align files...
                                 For Each sMember As String In lALIGNSTOCOPY
-                                    If sTRSFilename = sMember Then
+                                    If sTRSFilename + ".TRS" = sMember Then
                                         ' compare the two align files.
                                         bNotMatch = False
                                         Exit For
@@ -306,7 +306,7 @@ Partial Public Class MainWindow
             backupPath = WorkingDirectory.FullName & "\"
             ' Appending "\" to a path that already ends in one gives "\\". Collapsing it means
             ' "C:\Work\" stays "C:\Work\".
-            backupPath = Replace(backupPath, "\\", "\")
+            backupPath = CollapseDoubledSeparators(backupPath)
             Console.WriteLine("Backup path: " & backupPath)
 
             'save newly modified report definitions to a subfolder in the working directory
@@ -349,7 +349,7 @@ Partial Public Class MainWindow
                     pathSource = Replace(pathSource, "\\", "\")
                     fl = New FileInfo(pathSource)
 
-                    Dim pathDest As String = Replace(backupPath, "\\", "\") & item
+                    Dim pathDest As String = CollapseDoubledSeparators(backupPath) & item
                     If fl.Exists Then
 
                         'Copy the file into the new directory

@@ -46,9 +46,9 @@ Partial Public Class MainWindow
                         ' Overwrites any copy already in the export folder.
                         subroutineFile.CopyTo(exportFolder & subroutineFile.Name, True)
                     Else
-                        ' Current directory on, with neither the "first" flag nor the user
-                        ' directory, uses only the current folder.
-                        If _pcdInfo.PCDSearchOptions.RecallAlignment_SearchesInCurrentDirectory And Not _pcdInfo.PCDSearchOptions.RecallAlignment_SearchesInCurrentDirectoryFirst And Not _pcdInfo.PCDSearchOptions.RecallAlignment_SearchesInUserDirectory Then
+                        ' Current directory on without the user directory, with or without the
+                        ' "first" flag, uses only the current folder.
+                        If _pcdInfo.PCDSearchOptions.RecallAlignment_SearchesInCurrentDirectory And Not _pcdInfo.PCDSearchOptions.RecallAlignment_SearchesInUserDirectory Then
                             searchFolder = currentFolder
                         ElseIf _pcdInfo.PCDSearchOptions.RecallAlignment_SearchesInUserDirectory And Not _pcdInfo.PCDSearchOptions.RecallAlignment_SearchesInCurrentDirectory Then
                             searchFolder = userFolder

@@ -47,24 +47,25 @@ Partial Public Class MainWindow
 
 
             ' Both paths are quoted so spaces survive. The script gets the archive path first and
-            ' the info directory second.
-            Dim strScriptParameters As String = dtpd_StartingPoint _
-                                              & " " & """" & strArchiveFullFileName & """" _
+            ' the info directory second; the script's own path, which holds a space, is handed
+            ' over apart from them.
+            Dim strScriptParameters As String = """" & strArchiveFullFileName & """" _
                                               & " " & """" & LocalPCDInfoDirectory.ToString & """"
             Dim fiStartingPoitn As New System.IO.FileInfo(dtpd_StartingPoint)
             If Not fiStartingPoitn Is Nothing Then
-                ' Stop before any logging or Shell call if the batch file check fails.
+                ' Stop before any logging or start of the script if the batch file check fails.
                 If Not isFileReady(fiStartingPoitn) Then
                     Throw New System.Exception("File Does Not Exist. " & dtpd_StartingPoint)
                 End If
             End If
 
-            LogMessage(CMD_Prefix & strScriptParameters)
+            LogMessage(CMD_Prefix & dtpd_StartingPoint & " " & strScriptParameters)
 
-            ' Wait is True with a timeout of -1, so the worker thread blocks until the batch
-            ' script exits. Once it has exited, Shell returns zero, so the logged value is not a
-            ' live process ID.
-            Dim intProcessID As Integer = Shell(strScriptParameters, AppWinStyle.NormalFocus, True, -1)
+            ' WaitForExit has no timeout, so the worker thread blocks until the batch script
+            ' exits. By then the logged process ID is no longer a live one.
+            Dim scriptProcess As Process = Process.Start(dtpd_StartingPoint, strScriptParameters)
+            scriptProcess.WaitForExit()
+            Dim intProcessID As Integer = scriptProcess.Id
             LogMessage("Process.Start.ProcessID = " & intProcessID.ToString)
             LogMessage("")
 
@@ -106,8 +107,9 @@ Partial Public Class MainWindow
             If Not e.Error Is Nothing Then
                 MessageBox.Show(e.Error.Message)
             ElseIf e.Cancelled Then
-                MessageBox.Show("File Generation Completed." & vbCrLf & "Check your 'My Documents' Folder", "File Generation Completed", MessageBoxButton.OK, MessageBoxImage.Information)
                 boolError = True
+            ElseIf Not boolError Then
+                MessageBox.Show("File Generation Completed." & vbCrLf & "Check your 'My Documents' Folder", "File Generation Completed", MessageBoxButton.OK, MessageBoxImage.Information)
             End If
         Catch ex As Exception
             ErrorLogging(ex, "LocalPCDInfoBackgroundWorker.RunWorkerCompleted")

@@ -25,8 +25,9 @@ Partial Public Class MainWindow
             r.DoWorkEventArgs = p
             ''' Batch for each loaded part program
             For partnum = 1 To _pcdApplication.Parts.Count
-                ' One StatusBarInfo instance serves both bars; PGBNumber is switched before each
-                ' report.
+                ' Each report gets its own StatusBarInfo, since the bar handler reads it later on
+                ' the GUI thread, after this loop may have gone on.
+                r = New StatusBarInfo With {.PGBMaximum = r.PGBMaximum, .DoWorkEventArgs = p}
                 r.PGBNumber = StatusBarInfo.ENUM_PGB.TWO
                 r.Message = partnum.ToString & "' out of " & r.PGBMaximum.ToString
                 worker.ReportProgress(partnum, r)
@@ -38,6 +39,7 @@ Partial Public Class MainWindow
 
                 ''' Batch for each command in the part program
                 For cmdNumber = 1 To _commands.Count
+                    r = New StatusBarInfo With {.PGBMaximum = r.PGBMaximum, .DoWorkEventArgs = p}
                     r.PGBNumber = StatusBarInfo.ENUM_PGB.ONE
                     Dim com As Command = CType(_commands.Item(cmdNumber), PCDLRN.Command)
                     worker.ReportProgress(cmdNumber, r)
@@ -47,9 +49,10 @@ Partial Public Class MainWindow
                         Dim probeNotFound As Boolean = True
                         Dim s As String
 
+                        ' The list holds the probe's file names, so the .prb name is compared.
                         If _probeFiles.Count > 0 Then
                             For Each s In _probeFiles
-                                If StrComp(probe.ProbeID, s, CompareMethod.Binary) = 0 Then
+                                If StrComp(probe.ProbeID + ".prb", s, CompareMethod.Binary) = 0 Then
                                     probeNotFound = False
                                     Exit For
                                 End If
@@ -81,9 +84,11 @@ Partial Public Class MainWindow
                                 Dim UnitIsUsed As Boolean = True
                                 Dim s2 As String
 
+                                ' The list holds the names as stored below, with or without
+                                ' the .als added.
                                 If _alignmentFiles.Count > 0 Then
                                     For Each s2 In _alignmentFiles
-                                        If StrComp(rl, s2, CompareMethod.Binary) = 0 Then
+                                        If StrComp(rl, s2, CompareMethod.Binary) = 0 Or StrComp(rl + ".als", s2, CompareMethod.Binary) = 0 Then
                                             UnitIsUsed = False
                                             Exit For
                                         End If
@@ -321,7 +326,7 @@ Partial Public Class MainWindow
                     TempString4 = Replace(TempString4, ".prt", "ó3.html")
 
                     NewFileInfo = New FileInfo(TempString4)
-                    TempString5 = Replace(TempString, "\\", "\") & FileName
+                    TempString5 = CollapseDoubledSeparators(TempString) & FileName
 
                     If NewFileInfo.Exists = True Then
                         NewFileInfo.CopyTo(TempString5, True)

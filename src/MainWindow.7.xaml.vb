@@ -97,21 +97,25 @@ Partial Public Class MainWindow
             Dim Desktop As String = Environment.ExpandEnvironmentVariables(DirectCast(Application.Current, Application).GetAssemblyInfo().DirectoryName & "\")
             Desktop = Desktop & "..\PC_DMIS_PRT.exe"
             Desktop = Replace(Desktop, "", "")
-            Dim strArguement As String = Desktop & " /RegistryPath " & _archivePath & " /OpenDirectory " & _exportDirectory.ToString() & ""
+            ' Both paths are quoted, since they hold spaces; the tool's own path is handed over
+            ' apart from its arguments.
+            Dim strArguement As String = "/RegistryPath """ & _archivePath & """ /OpenDirectory """ & _exportDirectory.ToString() & """"
             Dim fileToRun As New FileInfo(Desktop)
-            ' A missing executable fails here, before Shell runs, and ends up in the Catch
-            ' below.
+            ' A missing executable fails here, before the tool is started, and ends up in the
+            ' Catch below.
             If fileToRun IsNot Nothing AndAlso Not fileToRun.Exists Then
                 Throw New Exception("The file " & Desktop)
             End If
 
             strArguement = Replace(strArguement, "", "")
 
-            Trace.WriteLine("[BATCH]" & strArguement)
-            ' Wait is True and no timeout is given, so this blocks the worker thread until the
-            ' tool exits. Cancellation is only checked after that, so a cancel request cannot
-            ' stop a running tool.
-            Dim intReturnValue As Integer = Interaction.Shell(strArguement, AppWinStyle.NormalFocus, True)
+            Trace.WriteLine("[BATCH]" & Desktop & " " & strArguement)
+            ' WaitForExit has no timeout, so this blocks the worker thread until the tool exits.
+            ' Cancellation is only checked after that, so a cancel request cannot stop a running
+            ' tool.
+            Dim archiver As Process = Process.Start(Desktop, strArguement)
+            archiver.WaitForExit()
+            Dim intReturnValue As Integer = archiver.ExitCode
 
             ' Log the batch that was processed
             Trace.WriteLine("[BATCH] (PC_DMIS_PRT.exe).The return code was: " & intReturnValue.ToString())

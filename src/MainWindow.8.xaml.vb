@@ -92,7 +92,7 @@ Partial Public Class MainWindow
                 ' When the tool sits in a drive root, DirectoryName already ends in a backslash,
                 ' so "C:\" & "\prt_log.txt" gives "C:\\prt_log.txt"; this collapses the doubled
                 ' separator.
-                _logFilePath = _logFilePath.Replace("\\", "\")
+                _logFilePath = CollapseDoubledSeparators(_logFilePath)
 
                 ' FileMode.Create truncates any earlier log, so the file only ever holds the
                 ' current run.

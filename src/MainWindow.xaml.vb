@@ -120,8 +120,7 @@ Partial Public Class MainWindow
             Me._pcdInfo = New PCDInfoNS.PCDInfo()
             Me._osName = Me.Get_OS_NAME()
 
-            ' When this is False, the exception thrown below goes to the catch block and is
-            ' logged. The window still opens, but PC-DMIS is never queried.
+            ' When this is False, the program says so below and closes.
             If Me.ResolveSelectedFolder() Then
 
                 'Hide ProgressBar object!
@@ -161,9 +160,10 @@ Partial Public Class MainWindow
                 End If
 
             Else
-                ' This exception is caught just below and only logged, so the constructor returns
-                ' normally and the window still opens.
-                Throw New Exception("PC-DMIS is not installed. Program will now close.")
+                ' End stops the process at once, as the message says, so no window opens without
+                ' its setup.
+                MessageBox.Show("PC-DMIS is not installed. Program will now close.")
+                End
             End If
 
         Catch ex As Exception
@@ -318,6 +318,14 @@ Partial Public Class MainWindow
     ''' </summary>
     Private Function Get_OS_NAME() As String
         Return My.Computer.Info.OSFullName
+    End Function
+
+    ''' <summary>
+    ''' The path with each doubled separator made single, but for the two that begin a network
+    ''' path (\\server\share), which stay.
+    ''' </summary>
+    Private Shared Function CollapseDoubledSeparators(ByVal fullPath As String) As String
+        Return fullPath.Substring(0, 1) & Replace(fullPath, "\\", "\", 2)
     End Function
 
 #End Region
