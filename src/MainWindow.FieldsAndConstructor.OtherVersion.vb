@@ -69,14 +69,14 @@ Partial Public Class MainWindow
 
     Dim _assemblyLocation As String
 
-    Private Declare Function IsWow64Process Lib "kernel32" (ByVal p0 As Long, ByRef p1 As Long) As Long
+    Private Declare Function IsWow64Process Lib "kernel32" (ByVal hProcess As Long, ByRef wow64Process As Long) As Long
 
     Public Sub New()
 
         Try
             Dim assemblyFile As FileInfo
             Dim prtVersion As System.Version
-            Dim d As Integer
+            Dim pcdVersion As Integer
 
             ' This call is required by the designer.
             InitializeComponent()
@@ -96,9 +96,9 @@ Partial Public Class MainWindow
 
                 ' FileMode.Create truncates any earlier log, so the file only ever holds the
                 ' current run.
-                nCFtO7KYAUGx36hJba.laebcQ6CDFOxLt66q8.qiZeuASRGR = New FileStream(_logFilePath, FileMode.Create)
-                nCFtO7KYAUGx36hJba.laebcQ6CDFOxLt66q8.elCeqyCWej = New TextWriterTraceListener(nCFtO7KYAUGx36hJba.laebcQ6CDFOxLt66q8.qiZeuASRGR)
-                Trace.Listeners.Add(nCFtO7KYAUGx36hJba.laebcQ6CDFOxLt66q8.elCeqyCWej)
+                ErrorLogger.LogStream = New FileStream(_logFilePath, FileMode.Create)
+                ErrorLogger.Listener = New TextWriterTraceListener(ErrorLogger.LogStream)
+                Trace.Listeners.Add(ErrorLogger.Listener)
                 ' AutoFlush writes each trace line to the file at once, so the log is complete
                 ' even if the process stops abruptly.
                 Trace.AutoFlush = True
@@ -140,11 +140,11 @@ Partial Public Class MainWindow
 
             ' A False result jumps to the handler, so no connection is made and no version-based
             ' disabling happens.
-            If Not TG8RF6jKq() Then
+            If Not ResolveSelectedFolder() Then
                 Throw New System.Exception("")
             End If
 
-            cm6Ar7Q7Z()
+            RunFadeAnimation()
 
             ' StackPanelOnline is enabled only when a running program is reachable and has an
             ' active part program; otherwise this code leaves it unchanged and _pcdCommands stays
@@ -153,23 +153,23 @@ Partial Public Class MainWindow
                 _pcdApp = PCDConnect.GetPCDApplication()
 
                 If _pcdApp IsNot Nothing Then
-                    Dmb5aAfOJ = _pcdApp.ActivePartProgram
+                    _partProgram = _pcdApp.ActivePartProgram
 
-                    If Dmb5aAfOJ IsNot Nothing Then
+                    If _partProgram IsNot Nothing Then
                         StackPanelOnline.IsEnabled = True
 
-                        _pcdCommands = DirectCast(Dmb5aAfOJ, PCDLRN.IPartProgram).Commands
+                        _pcdCommands = DirectCast(_partProgram, PCDLRN.IPartProgram).Commands
                     End If
                 End If
             End If
 
             ' If PCDFileVersionInfo cannot be converted, CInt throws, so both check boxes stay
             ' enabled and _isPcd2010OrLater stays False.
-            d = CInt(_pcdInfo.PCDFileVersionInfo)
+            pcdVersion = CInt(_pcdInfo.PCDFileVersionInfo)
 
             ' For example, 2009 disables the two options that need 2010 or later, while 2010 keeps
             ' them.
-            If d < 2010 Then
+            If pcdVersion < 2010 Then
                 cbx_AssociatedReportingFiles.IsEnabled = False
                 cbx_CommonDocumentsFolder.IsEnabled = False
             Else
@@ -177,7 +177,7 @@ Partial Public Class MainWindow
             End If
 
         Catch ex As System.Exception
-            ec3___err(ex, "")
+            ErrorLogger.LogError(ex, "")
         End Try
 
     End Sub
@@ -210,7 +210,7 @@ Partial Public Class MainWindow
             End Select
 
         Catch ex As System.Exception
-            ec3___err(ex, "")
+            ErrorLogger.LogError(ex, "")
         End Try
 
     End Sub
@@ -264,7 +264,7 @@ Partial Public Class MainWindow
             cbx_CommonDocumentsFolder.Background = _backgroundBrush
 
         Catch ex As System.Exception
-            ec3___err(ex, "")
+            ErrorLogger.LogError(ex, "")
         End Try
 
     End Sub
