@@ -260,8 +260,8 @@ Partial Public Class MainWindow
 
                     ' The control count bounds the inner loop; progress restarts at 1 for each
                     ' page.
-                    _pendingState = MainRinHPage1.ReportControls.Count
-                    For index1 = 1 To CInt(_pendingState)
+                    _pageControlCount = MainRinHPage1.ReportControls.Count
+                    For index1 = 1 To CInt(_pageControlCount)
                         Worker.ReportProgress(index1)
 
                         Dim Main1RinHPage11 As ReportControl = MainRinHRepCtrls.Item(index1)

@@ -334,28 +334,28 @@ Partial Public Class MainWindow
 
                 ' A new worker with fresh handlers is created on every call. It is cleared in the
                 ' Finally block, so handlers never pile up on a reused worker.
-                _archiveWorker = New BackgroundWorker
-                _archiveWorker.WorkerReportsProgress = True
-                _archiveWorker.WorkerSupportsCancellation = True
+                _reportingWorker = New BackgroundWorker
+                _reportingWorker.WorkerReportsProgress = True
+                _reportingWorker.WorkerSupportsCancellation = True
 
-                AddHandler _archiveWorker.ProgressChanged, AddressOf AnimateProgress
-                AddHandler _archiveWorker.RunWorkerCompleted, AddressOf _ReportingBackgroundWorker_RunWorkerCompleted
-                AddHandler _archiveWorker.DoWork, AddressOf _ReportingBackgroundWorker_DoWork
+                AddHandler _reportingWorker.ProgressChanged, AddressOf AnimateProgress
+                AddHandler _reportingWorker.RunWorkerCompleted, AddressOf _ReportingBackgroundWorker_RunWorkerCompleted
+                AddHandler _reportingWorker.DoWork, AddressOf _ReportingBackgroundWorker_DoWork
 
                 Me.lbl_Status.Content = "Waiting..."
 
                 ' The checkbox is handed to the worker as its argument.
-                _archiveWorker.RunWorkerAsync(cbx_ReportingFolder)
+                _reportingWorker.RunWorkerAsync(cbx_ReportingFolder)
 
                 ' The method does not return until the worker has finished. This keeps the
                 ' checklist steps running one after another.
-                While _archiveWorker.IsBusy
+                While _reportingWorker.IsBusy
                     WaitFor1SecondToFreeTheGuiThread()
                 End While
 
-                ' The green colour depends on _isCollecting being False once the worker has
+                ' The green colour depends on _reportingFolderFailed being False once the worker has
                 ' finished.
-                If Not _isCollecting Then
+                If Not _reportingFolderFailed Then
 
                     With cbx_ReportingFolder
                         .Foreground = Media.Brushes.Green
@@ -376,7 +376,7 @@ Partial Public Class MainWindow
 
         Finally
 
-            _archiveWorker = Nothing
+            _reportingWorker = Nothing
             ExportProgressBar.IsIndeterminate = False
             _busyStoryboard.Stop(cbx_ReportingFolder)
         End Try
@@ -472,7 +472,7 @@ Partial Public Class MainWindow
     End Sub
 
     Private Sub _ReportingBackgroundWorker_RunWorkerCompleted(ByVal sender As Object, ByVal e As RunWorkerCompletedEventArgs)
-        If WorkerFailed(e) Then _isCollecting = True
+        If WorkerFailed(e) Then _reportingFolderFailed = True
     End Sub
 
     Private Sub _ActivePartProgrammBackgroundWorker_DoWork(ByVal sender As Object, ByVal e As DoWorkEventArgs)

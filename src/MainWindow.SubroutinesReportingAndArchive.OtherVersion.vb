@@ -221,8 +221,8 @@ Partial Public Class MainWindow
                 While _statusWorker.IsBusy
                     System.Windows.Forms.Application.DoEvents()
                 End While
-                ' Green only if _isArchiving is False once the worker has ended.
-                If Not _isArchiving Then
+                ' Green only if _archiveFailed is False once the worker has ended.
+                If Not _archiveFailed Then
                     With cbx_7ZArchive
                         .Foreground = Brushes.Green
                         .Background = Brushes.Green

@@ -30,7 +30,7 @@ Partial Class MainWindow
     Private SelectedFolder As DirectoryInfo
     Private ListOfQFiles As List(Of String)
 
-    Private BW_CopySubroutine As BackgroundWorker
+    Private BW_CopyAssociatedReportingFiles As BackgroundWorker
     Private BW_ArchiveFile As BackgroundWorker
 
     Private ExitBecauseOfError As Boolean
@@ -343,28 +343,28 @@ Partial Class MainWindow
                 _busyStoryboard.Begin(cbx_AssociatedReportingFiles, True)
 
                 ' Create a new Background Worker. We need to create a New on every time we create a worker
-                BW_CopySubroutine = New BackgroundWorker()
+                BW_CopyAssociatedReportingFiles = New BackgroundWorker()
 
                 ' -- Set the WorkerReportsProgress
-                BW_CopySubroutine.WorkerReportsProgress = True
+                BW_CopyAssociatedReportingFiles.WorkerReportsProgress = True
 
                 ' -- Set the WorkerSupportsCancellation
-                BW_CopySubroutine.WorkerSupportsCancellation = True
+                BW_CopyAssociatedReportingFiles.WorkerSupportsCancellation = True
 
                 ' Wire the EventHandler to the ReportProgress
-                AddHandler BW_CopySubroutine.ProgressChanged, AddressOf OnWorkerProgressChanged
+                AddHandler BW_CopyAssociatedReportingFiles.ProgressChanged, AddressOf OnWorkerProgressChanged
 
                 ' Wire the EventHandler to the RunWorkCompleted
-                AddHandler BW_CopySubroutine.RunWorkerCompleted, AddressOf bgwGetData_RunWorkerCompleted
+                AddHandler BW_CopyAssociatedReportingFiles.RunWorkerCompleted, AddressOf bgwGetData_RunWorkerCompleted
 
                 ' Wire the Event to the DoWork
-                AddHandler BW_CopySubroutine.DoWork, AddressOf CopyReportFiles
+                AddHandler BW_CopyAssociatedReportingFiles.DoWork, AddressOf CopyReportFiles
 
                 ' Run the Workder
-                BW_CopySubroutine.RunWorkerAsync(cbx_AssociatedReportingFiles)
+                BW_CopyAssociatedReportingFiles.RunWorkerAsync(cbx_AssociatedReportingFiles)
 
                 ' 
-                While BW_CopySubroutine.IsBusy
+                While BW_CopyAssociatedReportingFiles.IsBusy
                     System.Windows.Forms.Application.DoEvents()
                 End While
 
@@ -388,7 +388,7 @@ Partial Class MainWindow
             _busyStoryboard.Stop(cbx_AssociatedReportingFiles)
 
             ' Set the BW back to Nothing
-            Me.BW_CopySubroutine = Nothing
+            Me.BW_CopyAssociatedReportingFiles = Nothing
 
             ' Clear the Status
             lbl_Status.Content = ""
@@ -463,7 +463,7 @@ Partial Class MainWindow
                 End While
 
                 ' Then the busy look can be removed.
-                If Not Me._isArchiving Then
+                If Not Me._archiveFailed Then
                     With cbx_7ZArchive
                         .Foreground = Brushes.Black
                         .BorderBrush = Brushes.Black

@@ -56,7 +56,7 @@ Partial Public Class MainWindow
             ' old Maximum.
             If p.ProgressPercentage = 1 Then
                 With ExportProgressBar
-                    .Maximum = CDbl(_pendingState)
+                    .Maximum = CDbl(_pageControlCount)
                 End With
             End If
 
@@ -78,7 +78,7 @@ Partial Public Class MainWindow
     ''' <summary>
     ''' This runs on the worker thread and must not touch WPF controls. Every exception is
     ''' caught and logged here, so the completed handler never sees p.Error from this method. A
-    ''' failure only shows up through _isArchiving.
+    ''' failure only shows up through _archiveFailed.
     ''' </summary>
     Private Sub DoBackgroundWork(ByVal o As Object, ByVal p As DoWorkEventArgs)
         ' store the object into a variable
@@ -128,7 +128,7 @@ Partial Public Class MainWindow
             Return
         Catch ex As Exception
             ' A failure sets the same flag that OnExportCompleted sets on cancellation.
-            _isArchiving = True
+            _archiveFailed = True
             ErrorLogger.LogError(ex, "")
             Return
         End Try
@@ -147,7 +147,7 @@ Partial Public Class MainWindow
                     MessageBoxButton.OK,
                     MessageBoxImage.Information
                 )
-                _isArchiving = True
+                _archiveFailed = True
                 Return
             End If
             Return

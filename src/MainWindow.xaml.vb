@@ -31,20 +31,20 @@ Partial Public Class MainWindow
 
     Private _activePpWorker As BackgroundWorker
     Private _filesWorker As BackgroundWorker
-    Private _archiveWorker As BackgroundWorker
+    Private _reportingWorker As BackgroundWorker
     Private _copyWorker As BackgroundWorker
     Private _statusWorker As BackgroundWorker
 
     Private _activePpSucceeded As Boolean
-    Private _isCollecting As Boolean
-    Private _isArchiving As Boolean
+    Private _reportingFolderFailed As Boolean
+    Private _archiveFailed As Boolean
     Private _hasFailed As Boolean
     Private _hasError As Boolean
 
     Private _archivePath As String = String.Empty
     Private _pageCount As Integer
     Private _currentPage As Integer
-    Private _pendingState As Object
+    Private _pageControlCount As Object
     Private _busyStoryboard As New Storyboard
     Private _progressAnimation As New DoubleAnimation
 
@@ -187,11 +187,11 @@ Partial Public Class MainWindow
             Me.btn_Cancel.Visibility = Visibility.Visible
             Me.ExportProgressBar.Visibility = Visibility.Visible
             Me.UpdateCheckBoxStyles()
-            Me._isCollecting = False
+            Me._reportingFolderFailed = False
             Me._activePpSucceeded = False
             Me._hasError = False
             Me._hasFailed = False
-            Me._isArchiving = False
+            Me._archiveFailed = False
 
             Me.CreateRegFilesInTheCurrentFolder()
             Me.CopyTheCalibrationAndSetupFiles()
@@ -217,7 +217,7 @@ Partial Public Class MainWindow
     ''' Asks the worker of the running step to cancel.
     ''' </summary>
     Private Sub OnCancelClick(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles btn_Cancel.Click
-        For Each worker As BackgroundWorker In {Me._archiveWorker, Me._activePpWorker, Me.BGW_CopyPP_AssociatedFiles, Me.BW_CopySubroutine, Me.BW_ArchiveFile}
+        For Each worker As BackgroundWorker In {Me._reportingWorker, Me._activePpWorker, Me.BGW_CopyPP_AssociatedFiles, Me.BW_CopyAssociatedReportingFiles, Me.BW_ArchiveFile}
             If worker IsNot Nothing AndAlso worker.IsBusy Then worker.CancelAsync()
         Next
     End Sub
