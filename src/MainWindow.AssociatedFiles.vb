@@ -55,7 +55,7 @@ Partial Public Class MainWindow
             AddHandler BGW_CopyPP_AssociatedFiles.RunWorkerCompleted,
                 AddressOf OnCollectionCompleted
             AddHandler BGW_CopyPP_AssociatedFiles.DoWork,
-                AddressOf RunProbeCollection
+                AddressOf CollectAssociatedFiles
 
             ' The bar stays indeterminate while copying, so Maximum and Value are not shown until
             ' Finally switches it off.

@@ -15,7 +15,7 @@ Partial Public Class MainWindow
 
 #End Region
 
-    Private Sub RunProbeCollection(ByVal o As Object, ByVal p As DoWorkEventArgs)
+    Private Sub CollectAssociatedFiles(ByVal o As Object, ByVal p As DoWorkEventArgs)
         Dim worker As BackgroundWorker = Nothing
         Try
             worker = TryCast(o, BackgroundWorker)
@@ -127,8 +127,8 @@ Partial Public Class MainWindow
                     If com.ObType = 175 Then
                         Dim r3 As String = com.GetText(CType(245, ENUM_FIELD_TYPES), 0)
                         If r3 <> "" Then
-                            Dim s3 As String = RemovePLine(r3)
-                            ' A Nothing result from RemovePLine adds nothing.
+                            Dim s3 As String = GetPathToFile(r3)
+                            ' A Nothing result from GetPathToFile adds nothing.
                             If s3 IsNot Nothing Then _extraFiles.Add(s3)
                         End If
                     End If
@@ -358,7 +358,7 @@ Partial Public Class MainWindow
     ''' The file that a report command's text names: the text without quotes and outer blanks, or
     ''' Nothing when that is no file name with an extension.
     ''' </summary>
-    Private Function RemovePLine(ByVal text As String) As String
+    Private Function GetPathToFile(ByVal text As String) As String
         Dim fileName As String = text.Replace("""", "").Trim()
         If Path.HasExtension(fileName) Then Return fileName
         Return Nothing

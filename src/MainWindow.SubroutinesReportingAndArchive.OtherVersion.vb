@@ -203,8 +203,8 @@ Partial Public Class MainWindow
                 _statusWorker.WorkerReportsProgress = True
                 _statusWorker.WorkerSupportsCancellation = True
                 AddHandler _statusWorker.ProgressChanged, AddressOf AnimateProgress
-                AddHandler _statusWorker.RunWorkerCompleted, AddressOf OnExportCompleted
-                AddHandler _statusWorker.DoWork, AddressOf DoBackgroundWork
+                AddHandler _statusWorker.RunWorkerCompleted, AddressOf OnArchiveCompleted
+                AddHandler _statusWorker.DoWork, AddressOf RunArchiver
                 With ExportProgressBar
                     .IsEnabled = True
                     ' Progress is counted in commands. Without _commands the previous Maximum

@@ -355,7 +355,7 @@ Partial Class MainWindow
                 AddHandler BW_CopyAssociatedReportingFiles.ProgressChanged, AddressOf OnWorkerProgressChanged
 
                 ' Wire the EventHandler to the RunWorkCompleted
-                AddHandler BW_CopyAssociatedReportingFiles.RunWorkerCompleted, AddressOf bgwGetData_RunWorkerCompleted
+                AddHandler BW_CopyAssociatedReportingFiles.RunWorkerCompleted, AddressOf OnReportingFilesCompleted
 
                 ' Wire the Event to the DoWork
                 AddHandler BW_CopyAssociatedReportingFiles.DoWork, AddressOf CopyReportFiles
@@ -439,10 +439,10 @@ Partial Class MainWindow
                 AddHandler BW_ArchiveFile.ProgressChanged, AddressOf AnimateProgress
 
                 ' Wire the EventHandler to the RunWorkCompleted
-                AddHandler BW_ArchiveFile.RunWorkerCompleted, AddressOf OnExportCompleted
+                AddHandler BW_ArchiveFile.RunWorkerCompleted, AddressOf OnArchiveCompleted
 
                 ' Wire the Event to the DoWork
-                AddHandler BW_ArchiveFile.DoWork, AddressOf DoBackgroundWork
+                AddHandler BW_ArchiveFile.DoWork, AddressOf RunArchiver
 
                 ' The bar stays indeterminate while zipping, and Maximum is only set when a
                 ' command list is loaded.

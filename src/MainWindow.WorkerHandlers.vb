@@ -14,7 +14,7 @@ Partial Public Class MainWindow
     Inherits System.Windows.Window
 
 #Region "Get Data Woker"
-    Private Sub bgwGetData_RunWorkerCompleted(ByVal o As Object, ByVal p As RunWorkerCompletedEventArgs)
+    Private Sub OnReportingFilesCompleted(ByVal o As Object, ByVal p As RunWorkerCompletedEventArgs)
         Try
             If p.Error IsNot Nothing Then
                 MessageBox.Show(p.Error.Message)
@@ -80,7 +80,7 @@ Partial Public Class MainWindow
     ''' caught and logged here, so the completed handler never sees p.Error from this method. A
     ''' failure only shows up through _archiveFailed.
     ''' </summary>
-    Private Sub DoBackgroundWork(ByVal o As Object, ByVal p As DoWorkEventArgs)
+    Private Sub RunArchiver(ByVal o As Object, ByVal p As DoWorkEventArgs)
         ' store the object into a variable
         Dim bgwAsync As BackgroundWorker = Nothing
         Try
@@ -127,14 +127,14 @@ Partial Public Class MainWindow
             End If
             Return
         Catch ex As Exception
-            ' A failure sets the same flag that OnExportCompleted sets on cancellation.
+            ' A failure sets the same flag that OnArchiveCompleted sets on cancellation.
             _archiveFailed = True
             ErrorLogger.LogError(ex, "")
             Return
         End Try
     End Sub
 
-    Private Sub OnExportCompleted(ByVal o As Object, ByVal p As RunWorkerCompletedEventArgs)
+    Private Sub OnArchiveCompleted(ByVal o As Object, ByVal p As RunWorkerCompletedEventArgs)
         Try
             If p.Error IsNot Nothing Then
                 MessageBox.Show(p.Error.Message)
