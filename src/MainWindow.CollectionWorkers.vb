@@ -230,51 +230,51 @@ Partial Public Class MainWindow
 
     Private Sub CopyReportFiles(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs)
         Dim Worker As BackgroundWorker = Nothing
-        Dim ProtectedPrntWrdFldrs As List(Of String)
+        Dim controlPaths As List(Of String)
         Try
-            Dim TempString, TempString2, TempString3, TempString4, TempString5 As String
-            Dim TempFileInfo1, TempFileInfo2 As FileInfo
-            Dim NewDir As DirectoryInfo
+            Dim reportFolder, masterTemplatePath, templateCopyPath, sourcePath, targetPath As String
+            Dim masterTemplate, templateCopy As FileInfo
+            Dim reportDirectory As DirectoryInfo
 
             Worker = TryCast(sender, BackgroundWorker)
 
-            ProtectedPrntWrdFldrs = New List(Of String)
-            Dim RinHwrd As ReportWindow = _partProgram.ReportWindow
-            If RinHwrd Is Nothing Then Throw New Exception("The RinHWrd Result is nothing")
+            controlPaths = New List(Of String)
+            Dim reportWindow As ReportWindow = _partProgram.ReportWindow
+            If reportWindow Is Nothing Then Throw New Exception("The ReportWindow object is nothing")
 
-            RinHwrd.WritePGMName()
+            reportWindow.WritePGMName()
 
-            TempString2 = RinHwrd.MasterTemplatePath
+            masterTemplatePath = reportWindow.MasterTemplatePath
 
-            Dim MainRinHpage As Pages = RinHwrd.Pages
-            If MainRinHpage Is Nothing Then Throw New Exception("The Pages object is nothing")
+            Dim reportPages As Pages = reportWindow.Pages
+            If reportPages Is Nothing Then Throw New Exception("The Pages object is nothing")
 
-            _pageCount = MainRinHpage.Count
+            _pageCount = reportPages.Count
             ' Any non-zero page count counts as True.
-            If MainRinHpage.Count Then
+            If reportPages.Count Then
                 For index = 1 To _pageCount
                     _currentPage = index
-                    Dim MainRinHPage1 As PCDLRN.Page = MainRinHpage.Item(index)
-                    Dim MainRinHRepCtrls As ReportControls = MainRinHPage1.ReportControls
-                    If MainRinHPage1 Is Nothing Then Throw New Exception("The Page object is nothing")
+                    Dim reportPage As PCDLRN.Page = reportPages.Item(index)
+                    Dim pageControls As ReportControls = reportPage.ReportControls
+                    If reportPage Is Nothing Then Throw New Exception("The Page object is nothing")
 
                     ' The control count bounds the inner loop; progress restarts at 1 for each
                     ' page.
-                    _pageControlCount = MainRinHPage1.ReportControls.Count
+                    _pageControlCount = reportPage.ReportControls.Count
                     For index1 = 1 To CInt(_pageControlCount)
                         Worker.ReportProgress(index1)
 
-                        Dim Main1RinHPage11 As ReportControl = MainRinHRepCtrls.Item(index1)
-                        If Main1RinHPage11 Is Nothing Then Throw New Exception("The ReportControl object is nothing")
+                        Dim pageControl As ReportControl = pageControls.Item(index1)
+                        If pageControl Is Nothing Then Throw New Exception("The ReportControl object is nothing")
 
-                        Select Case CInt(Main1RinHPage11.ObType)
+                        Select Case CInt(pageControl.ObType)
                             ' Only these control types are cast to IReportLiteralActiveX; the cast
                             ' would throw for others.
                             Case 26603, 26515, 60448
                                 ' Paths are stored once each, compared case-sensitively.
-                                If ProtectedPrntWrdFldrs.IndexOf(DirectCast(Main1RinHPage11, IReportLiteralActiveX).Path) = -1 Then
+                                If controlPaths.IndexOf(DirectCast(pageControl, IReportLiteralActiveX).Path) = -1 Then
 
-                                    ProtectedPrntWrdFldrs.Add(DirectCast(Main1RinHPage11, IReportLiteralActiveX).Path)
+                                    controlPaths.Add(DirectCast(pageControl, IReportLiteralActiveX).Path)
                                 End If
                         End Select
 
@@ -287,49 +287,49 @@ Partial Public Class MainWindow
                 Next
             End If
 
-            TempString = _exportDirectory.FullName & "\ReportFiles\"
+            reportFolder = _exportDirectory.FullName & "\ReportFiles\"
             ' Every ".prt" in the export path becomes a folder separator, so
             ' "C:\Out\Part1.prt\ReportFiles\" turns into "C:\Out\Part1\\ReportFiles\" and report
             ' files get a folder per program.
-            TempString = Replace(TempString, ".prt", "\")
-            Trace.WriteLine("Export folder: " & TempString)
-            NewDir = New DirectoryInfo(TempString)
+            reportFolder = Replace(reportFolder, ".prt", "\")
+            Trace.WriteLine("Export folder: " & reportFolder)
+            reportDirectory = New DirectoryInfo(reportFolder)
 
-            If NewDir.Exists = False Then
-                NewDir.Create()
+            If reportDirectory.Exists = False Then
+                reportDirectory.Create()
             End If
 
-            TempFileInfo1 = New FileInfo(TempString2)
-            TempString3 = TempString & "\" & TempFileInfo1.Name
-            TempString3 = Replace(TempString3, "ó3", "")
-            TempFileInfo2 = New FileInfo(TempString3)
+            masterTemplate = New FileInfo(masterTemplatePath)
+            templateCopyPath = reportFolder & "\" & masterTemplate.Name
+            templateCopyPath = Replace(templateCopyPath, "ó3", "")
+            templateCopy = New FileInfo(templateCopyPath)
 
             ' An existing read-only copy would make the overwriting CopyTo fail, so its attributes
             ' are reset to Normal first.
-            If TempFileInfo2.Exists Then
-                TempFileInfo2.Attributes = FileAttributes.Normal
+            If templateCopy.Exists Then
+                templateCopy.Attributes = FileAttributes.Normal
             End If
             ' A missing master template is skipped without an error.
-            If TempFileInfo1.Exists Then
-                TempFileInfo1.CopyTo(TempString3, True)
+            If masterTemplate.Exists Then
+                masterTemplate.CopyTo(templateCopyPath, True)
             End If
 
             If _pcdInfo.PCDInstallFolder IsNot Nothing Then
-                For Each FileName As String In ProtectedPrntWrdFldrs
+                For Each FileName As String In controlPaths
 
                     Dim NewFileInfo As FileInfo
                     ' If FileName is already a rooted path, Path.Combine returns it unchanged and
                     ' the install folder is ignored.
-                    TempString4 = System.IO.Path.Combine(_pcdInfo.PCDInstallFolder, FileName)
+                    sourcePath = System.IO.Path.Combine(_pcdInfo.PCDInstallFolder, FileName)
                     ' The source is looked up with ".prt" swapped for the fixed suffix, but the
                     ' destination below keeps FileName as collected.
-                    TempString4 = Replace(TempString4, ".prt", "ó3.html")
+                    sourcePath = Replace(sourcePath, ".prt", "ó3.html")
 
-                    NewFileInfo = New FileInfo(TempString4)
-                    TempString5 = CollapseDoubledSeparators(TempString) & FileName
+                    NewFileInfo = New FileInfo(sourcePath)
+                    targetPath = CollapseDoubledSeparators(reportFolder) & FileName
 
                     If NewFileInfo.Exists = True Then
-                        NewFileInfo.CopyTo(TempString5, True)
+                        NewFileInfo.CopyTo(targetPath, True)
                         Trace.WriteLine(" +" & NewFileInfo.FullName)
                     End If
 
