@@ -194,16 +194,16 @@ Partial Public Class MainWindow
                     strPPPathAndFilename = strTheSearchPath & "\" & strProbeFile
                     strPPPathAndFilename = CollapseDoubledSeparators(strPPPathAndFilename)
 
-                    Dim alignmentfileinfo As New FileInfo(strPPPathAndFilename)
+                    Dim probefileinfo As New FileInfo(strPPPathAndFilename)
 
                     ' A file found in no location is skipped without a message.
-                    If alignmentfileinfo.Exists Then
+                    If probefileinfo.Exists Then
 
                         ' Overwrites an earlier copy of the same name in the export folder.
-                        alignmentfileinfo.CopyTo(strProbeFileFullname, True)
+                        probefileinfo.CopyTo(strProbeFileFullname, True)
 
                         Trace.WriteLine(
-                            "Probe file , """ & alignmentfileinfo.FullName & """ , has been copied to: " & strProbeFileFullname)
+                            "Probe file , """ & probefileinfo.FullName & """ , has been copied to: " & strProbeFileFullname)
 
                     End If
 

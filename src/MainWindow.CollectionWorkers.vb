@@ -81,7 +81,7 @@ Partial Public Class MainWindow
                             End If
 
                             If Not String.IsNullOrEmpty(rl) Then
-                                Dim UnitIsUsed As Boolean = True
+                                Dim alignmentNotFound As Boolean = True
                                 Dim s2 As String
 
                                 ' The list holds the names as stored below, with or without
@@ -89,13 +89,13 @@ Partial Public Class MainWindow
                                 If _alignmentFiles.Count > 0 Then
                                     For Each s2 In _alignmentFiles
                                         If StrComp(rl, s2, CompareMethod.Binary) = 0 Or StrComp(rl + ".als", s2, CompareMethod.Binary) = 0 Then
-                                            UnitIsUsed = False
+                                            alignmentNotFound = False
                                             Exit For
                                         End If
                                     Next
                                 End If
 
-                                If UnitIsUsed Then 'If the Alignment station is not already in the List
+                                If alignmentNotFound Then 'If the Alignment station is not already in the List
                                     ' The extension test ignores case but the stored name keeps
                                     ' its casing; "Base" is stored as "Base.als", and "base.ALS"
                                     ' stays as is.

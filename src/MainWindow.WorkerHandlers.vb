@@ -89,31 +89,31 @@ Partial Public Class MainWindow
 
             ' Any existing archive is deleted before the tool runs, so a file at _archivePath
             ' afterwards was written by this run.
-            Dim ProcessFilePath As New FileInfo(_archivePath)
-            If ProcessFilePath IsNot Nothing AndAlso ProcessFilePath.Exists Then
-                ProcessFilePath.Delete()
+            Dim archiveFile As New FileInfo(_archivePath)
+            If archiveFile IsNot Nothing AndAlso archiveFile.Exists Then
+                archiveFile.Delete()
             End If
 
-            Dim Desktop As String = Environment.ExpandEnvironmentVariables(DirectCast(Application.Current, Application).GetAssemblyInfo().DirectoryName & "\")
-            Desktop = Desktop & "..\PC_DMIS_PRT.exe"
-            Desktop = Replace(Desktop, "", "")
+            Dim archiverPath As String = Environment.ExpandEnvironmentVariables(DirectCast(Application.Current, Application).GetAssemblyInfo().DirectoryName & "\")
+            archiverPath = archiverPath & "..\PC_DMIS_PRT.exe"
+            archiverPath = Replace(archiverPath, "", "")
             ' Both paths are quoted, since they hold spaces; the tool's own path is handed over
             ' apart from its arguments.
-            Dim strArguement As String = "/RegistryPath """ & _archivePath & """ /OpenDirectory """ & _exportDirectory.ToString() & """"
-            Dim fileToRun As New FileInfo(Desktop)
+            Dim arguments As String = "/RegistryPath """ & _archivePath & """ /OpenDirectory """ & _exportDirectory.ToString() & """"
+            Dim fileToRun As New FileInfo(archiverPath)
             ' A missing executable fails here, before the tool is started, and ends up in the
             ' Catch below.
             If fileToRun IsNot Nothing AndAlso Not fileToRun.Exists Then
-                Throw New Exception("The file " & Desktop)
+                Throw New Exception("The file " & archiverPath)
             End If
 
-            strArguement = Replace(strArguement, "", "")
+            arguments = Replace(arguments, "", "")
 
-            Trace.WriteLine("[BATCH]" & Desktop & " " & strArguement)
+            Trace.WriteLine("[BATCH]" & archiverPath & " " & arguments)
             ' WaitForExit has no timeout, so this blocks the worker thread until the tool exits.
             ' Cancellation is only checked after that, so a cancel request cannot stop a running
             ' tool.
-            Dim archiver As Process = Process.Start(Desktop, strArguement)
+            Dim archiver As Process = Process.Start(archiverPath, arguments)
             archiver.WaitForExit()
             Dim intReturnValue As Integer = archiver.ExitCode
 
