@@ -32,7 +32,7 @@ Partial Public Class MainWindow
                 r.Message = partnum.ToString & "' out of " & r.PGBMaximum.ToString
                 worker.ReportProgress(partnum, r)
 
-                Dim program As PartProgram = CType(_pcdApplication.Parts.Item(partnum), PartProgram)
+                Dim program As PartProgram = _pcdApplication.Parts.Item(partnum)
                 ' The field is replaced per program because OnProgressChanged reads
                 ' _commands.Count as the command bar maximum.
                 _commands = program.Commands
@@ -41,7 +41,7 @@ Partial Public Class MainWindow
                 For cmdNumber = 1 To _commands.Count
                     r = New StatusBarInfo With {.PGBMaximum = r.PGBMaximum, .DoWorkEventArgs = p}
                     r.PGBNumber = StatusBarInfo.ENUM_PGB.ONE
-                    Dim com As Command = CType(_commands.Item(cmdNumber), PCDLRN.Command)
+                    Dim com As Command = _commands.Item(cmdNumber)
                     worker.ReportProgress(cmdNumber, r)
 
                     If com.IsLoadProbe Then 'If the command is a Load probe command
@@ -279,7 +279,7 @@ Partial Public Class MainWindow
                         End Select
 
                         ' Cancelling here returns before any file is copied.
-                        If CType(sender, BackgroundWorker).CancellationPending Then
+                        If Worker.CancellationPending Then
                             e.Cancel = True
                             Return
                         End If

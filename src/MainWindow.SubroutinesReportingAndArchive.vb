@@ -513,7 +513,7 @@ Partial Class MainWindow
                     Trace.WriteLine("Post.Processing.File")
 
                     ' The post processor
-                    PostProcessorFileName = CStr(CType(Application.Current, Application).GetAssemblyInfo().DirectoryName) & "\PostProcess.exe"
+                    PostProcessorFileName = CType(Application.Current, Application).GetAssemblyInfo().DirectoryName & "\PostProcess.exe"
                     PostProcessorFileName = CollapseDoubledSeparators(PostProcessorFileName)
 
                     ' The archive path is quoted so a path with spaces reaches the tool as one

@@ -135,13 +135,13 @@ Partial Public Class MainWindow
                     Me._pcdApplication = PCDConnectNS.PCDConnect.GetPCDApplication()
 
                     If Me._pcdApplication IsNot Nothing Then
-                        Me._partProgram = CType(Me._pcdApplication.ActivePartProgram, PCDLRN.PartProgram)
+                        Me._partProgram = Me._pcdApplication.ActivePartProgram
 
                         If Me._partProgram IsNot Nothing Then
                             ' The online options are enabled here only when a running PC-DMIS
                             ' instance has an active part program.
                             Me.StackPanelOnline.IsEnabled = True
-                            Me._commands = CType(Me._partProgram.Commands, PCDLRN.Commands)
+                            Me._commands = Me._partProgram.Commands
                         End If
                     End If
 
