@@ -409,8 +409,6 @@ Partial Class MainWindow
 
         Try
 
-            Dim listOfControlNamesToArchive As New List(Of String)
-
             ' If the Cbx_ is Checked
             If cbx_7ZArchive.IsChecked Then
 

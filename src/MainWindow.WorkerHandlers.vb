@@ -48,8 +48,6 @@ Partial Public Class MainWindow
     End Sub
 
     Private Sub OnWorkerProgressChanged(ByVal o As Object, ByVal p As ProgressChangedEventArgs)
-        Dim e As DoWorkEventArgs
-        Dim chck As System.Windows.Forms.CheckBox
         Try
             ' Progress value 1 sets Maximum before Value is assigned below. RangeBase keeps
             ' Value within Minimum and Maximum, so setting Value first would clip it to the
@@ -58,11 +56,6 @@ Partial Public Class MainWindow
                 With ExportProgressBar
                     .Maximum = CDbl(_pageControlCount)
                 End With
-            End If
-
-            e = TryCast(p.UserState, DoWorkEventArgs)
-            If e IsNot Nothing Then
-                chck = TryCast(e.Argument, System.Windows.Forms.CheckBox)
             End If
 
             lbl_Status.Content = "" & CStr(_currentPage) & "" & CStr(_pageCount) & ""
